@@ -190,11 +190,6 @@ Partial Public Class LRAjaxRequest
         End Try
     End Sub
 
-    Private Shared Function JsArg(ByVal value As Object) As String
-        Dim js As String = HttpUtility.JavaScriptStringEncode(Convert.ToString(value)).Replace("%", "\u0025")
-        Return HttpUtility.HtmlEncode(js)
-    End Function
-
     Private Shared Function HighlightMatch(ByVal text As String, ByVal pattern As String, ByVal searchText As String) As String
         Dim result As New StringBuilder
         Dim last As Integer = 0

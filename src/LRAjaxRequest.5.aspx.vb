@@ -7,8 +7,8 @@ Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
 Imports System.Data
 
-Imports Cylaza.Mediware.CAS.Core
-Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Sysatro.CAS.Core
+Imports Cylaza.Sysatro.CAS.Domain
 Imports System.Web.Script.Serialization
 Imports System.Web.Services.GeneratedAssemblies
 
@@ -37,7 +37,7 @@ Partial Public Class LRAjaxRequest
 
     Private Sub LR_ResultPrint()
         Dim objgen As New GenFunction
-        Dim ObjLabFacad As New Cylaza.Mediware.CAS.Domain.LabResultBLL
+        Dim ObjLabFacad As New Cylaza.Sysatro.CAS.Domain.LabResultBLL
         Dim dtblLab As New DataTable
         Dim ActRight As String
         Dim stbActivity As New System.Text.StringBuilder()
@@ -79,7 +79,7 @@ Partial Public Class LRAjaxRequest
             End If
 
             Dim PtNo As String = ""
-            Dim ObjPatient As New Cylaza.Mediware.CAS.Domain.PatientBLL()
+            Dim ObjPatient As New Cylaza.Sysatro.CAS.Domain.PatientBLL()
             If Not IsNothing(Request("PtNo")) Then
                 PtNo = ObjPatient.PatientNumberConvert(Request("PtNo").Trim)
             End If
@@ -206,7 +206,7 @@ Partial Public Class LRAjaxRequest
     End Sub
 
     Private Sub LR_InterpretationProcedures(Optional ByVal Searchval As String = "", Optional ByVal Ptype As String = "", Optional ByVal TemplateType As String = "")
-        Dim ObjLabFacad As New Cylaza.Mediware.CAS.Domain.LabResultBLL
+        Dim ObjLabFacad As New Cylaza.Sysatro.CAS.Domain.LabResultBLL
         Dim dtblLab As New DataTable
         Dim stbActivity As New System.Text.StringBuilder()
         Dim Condition As String = ""

@@ -227,28 +227,6 @@ Partial Class LRAjaxRequest
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Returns the HTML-encoded text with every case-insensitive occurrence of searchVal wrapped in
-    ''' a red span. Regex.Escape makes characters such as "." or "(" in the search text match
-    ''' literally.
-    ''' </summary>
-    Private Shared Function HighlightMatch(ByVal text As String, ByVal searchVal As String) As String
-        Dim sb As New StringBuilder
-        Dim pos As Integer = 0
-        For Each m As Match In Regex.Matches(text, Regex.Escape(searchVal), RegexOptions.IgnoreCase)
-            ' Each slice of the raw text is encoded on its own so match indices stay valid on the
-            ' unencoded text. Encoding the whole name first would shift every index after an
-            ' entity such as &amp;.
-            sb.Append(HttpUtility.HtmlEncode(text.Substring(pos, m.Index - pos)))
-            ' The matched slice is replaced by the encoded search text, so it takes the typed
-            ' casing. For "Maria Anand" and "an", matches sit at 6 and 8, giving "Maria " +
-            ' span("an") + span("an") + "d".
-            sb.Append("<span style='color:red'>").Append(HttpUtility.HtmlEncode(searchVal)).Append("</span>")
-            pos = m.Index + m.Length
-        Next
-        sb.Append(HttpUtility.HtmlEncode(text.Substring(pos)))
-        Return sb.ToString
-    End Function
 
 
 #End Region

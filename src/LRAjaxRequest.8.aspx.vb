@@ -8,9 +8,9 @@ Imports System.Web.Services.Description
 Imports System.IO
 Imports System.Data
 Imports System.Data.SqlClient
-Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Sysatro.CAS.Domain
 Imports System.Text
-Imports Cylaza.Mediware.CAS.Core
+Imports Cylaza.Sysatro.CAS.Core
 
 Partial Public Class LRAjaxRequest : Inherits System.Web.UI.Page
 

@@ -2,13 +2,27 @@ Imports System.IO
 Imports System.Web
 Imports System.Web.Script.Serialization
 Imports System.Web.Services
-Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Sysatro.CAS.Domain
 Imports System.Data
-Imports Cylaza.Mediware.CAS.Core
+Imports Cylaza.Sysatro.CAS.Core
 Imports System.Text
 
 Partial Public Class LRAjaxRequest
     Inherits System.Web.UI.Page
+
+    ''' <summary>
+    ''' Calls the LR_ method that Request("Action") names without its prefix (Action=GetDoctor calls
+    ''' LR_GetDoctor), each argument from the request parameter named like the method's parameter;
+    ''' a missing one takes the parameter's default. An unknown Action writes nothing.
+    ''' </summary>
+    Private Sub Page_Load(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Load
+        Dim method As System.Reflection.MethodInfo = GetType(LRAjaxRequest).GetMethod("LR_" & Request("Action"), System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.NonPublic)
+        If method Is Nothing Then Exit Sub
+        ' The verification list reads ViewState("Rights"), which only LoadRights sets.
+        If method.Name = "LR_ResultVerificationHomeLoad" Then LoadRights()
+        method.Invoke(Me, method.GetParameters().Select(Function(p) If(Request(p.Name) Is Nothing, If(p.IsOptional, p.DefaultValue, Nothing), Convert.ChangeType(Request(p.Name), p.ParameterType))).ToArray())
+    End Sub
+
     Private Sub LR_ResultEntryHomeLoad()
 
         Dim Tmpfun As New GenFunction
