@@ -396,10 +396,10 @@ Partial Public Class LRAjaxRequest
                             If CType(ViewState("Rights"), DataTable).Select("CMENU_UNIQUEID='TREATMENT_SUMMARY'").Count > 0 Then
                                 ' Outpatient bills get the Treatment Summary title, and all others
                                 ' get Progress Note Summary.
-                                CheckTS = "<img src='../img/TreatmentSum.png' id='btnTrSummary' alt='Treatment Summary' class='NewButton PToolClick' title='" & IIf(ReportRow("BMC_IPOP") = "O", "Treatment Summary", "Progress Note Summary") & "'"
+                                CheckTS = "<img src='../img/TreatmentSum.png' id='btnTrSummary' alt='Treatment Summary' class='NewButton PToolClick' title='" & IIf(ReportRow("BMC_IPOP") = "O", "Treatment Summary", "Progress Note Summary") & "' "
                                 CheckTS = CheckTS + "style='margin-top: -5px;margin-left: 10px;display: inline;float: right;height: 13px;' data-ptno='" & HtmlText(ReportRow("PT_NO")) & "' data-ipop='" & HtmlText(ReportRow("BMC_IPOP")) & "' "
                                 CheckTS = CheckTS + "data-IPNo='" & HtmlText(ReportRow("ip_no")) & "' "
-                                CheckTS = CheckTS + "data-docode='" & HtmlText(ReportRow("do_code")) & "' "
+                                CheckTS = CheckTS + "data-docode='" & HtmlText(ReportRow("do_code")) & "' />"
                             Else
                                 CheckTS = ""
                             End If
