@@ -42,5 +42,9 @@ echo "Serving http://127.0.0.1:$PORT/LabResult/LRAjaxRequest.aspx"
 
 if [ "${1:-}" = test ]; then
     dotnet build tests/Tests.vbproj -nologo -v q -clp:ErrorsOnly
-    LAB_URL="http://127.0.0.1:$PORT" mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Tests.dll
+    set +e
+    LAB_URL="http://127.0.0.1:$PORT" mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe tests/bin/Tests.dll | tee run/tests.log
+    status=${PIPESTATUS[0]}
+    awk '/Tests  Total:/ { gsub(",", ""); print "xunit: " $3 - $5 - $7 - $9 " passed, " $5 + $7 " failed" }' run/tests.log
+    exit "$status"
 fi
