@@ -33,12 +33,19 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub SampleTypesOfTheHospitalAndSpecimensOfAll()
+    Public Sub SampleTypesOfTheHospital()
         Sql("INSERT INTO sample VALUES ('SA1', 'Serum Tube', 'H1'), ('SA2', 'Serum Cup', 'H2')")
         Dim html As String = Lab("L1", "Action=SampleTypes&sWord=serum")
         Assert.Contains("InsertSampleTypes('SA1','Serum Tube')", html)
         Assert.DoesNotContain("SA2", html)
-        Assert.True(Lists(Lab("L1", "Action=Specimens&Searchval=serum"), "InsertSpecimens('Serum Cup','SA2')", "InsertSpecimens('Serum Tube','SA1')"))
+    End Sub
+
+    <Fact>
+    Public Sub SpecimensOfEveryHospital()
+        Sql("INSERT INTO sample VALUES ('SA3', 'Swab Nose', 'H1'), ('SA4', 'Swab Throat', 'H2'), ('SA5', 'Stool', 'H1')")
+        Dim html As String = Lab("L1", "Action=Specimens&Searchval=swab")
+        Assert.True(Lists(html, "InsertSpecimens('Swab Nose','SA3')", "InsertSpecimens('Swab Throat','SA4')"))
+        Assert.DoesNotContain("SA5", html)
     End Sub
 
     <Fact>
@@ -50,14 +57,18 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub GttDataAndUnitsOfTheProcedure()
-        Sql("INSERT INTO gttvalue VALUES ('GLU', 'Fasting', 'F'), ('GLU', 'Post Meal', 'P'), ('HB', 'Fasting HB', 'H');
-            INSERT INTO procedureunit VALUES ('GLU', 'mg/dL'), ('GLU', 'mmol/L'), ('HB', 'g/dL')")
+    Public Sub GttDataOfTheProcedure()
+        Sql("INSERT INTO gttvalue VALUES ('GLU', 'Fasting', 'F'), ('GLU', 'Post Meal', 'P'), ('HB', 'Fasting HB', 'H')")
         Dim html As String = Lab("L1", "Action=GetGttDataForProcedure&PdCode=GLU&sWord=fast")
         Assert.Contains("InsertData('Fasting','F')", html)
         Assert.DoesNotContain("Post Meal", html)
         Assert.DoesNotContain("Fasting HB", html)
-        html = Lab("L1", "Action=GetProcedUnit&PdCode=GLU&sWord=dl&CtrlId=txtUnit")
+    End Sub
+
+    <Fact>
+    Public Sub ProcedUnitsOfTheProcedure()
+        Sql("INSERT INTO procedureunit VALUES ('GLU', 'mg/dL'), ('GLU', 'mmol/L'), ('HB', 'g/dL')")
+        Dim html As String = Lab("L1", "Action=GetProcedUnit&PdCode=GLU&sWord=dl&CtrlId=txtUnit")
         Assert.Contains("InsertProcedure('mg/dL','txtUnit')", html)
         Assert.DoesNotContain("mmol", html)
         Assert.DoesNotContain("g/dL'", html.Replace("mg/dL'", ""))
@@ -72,13 +83,18 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub OrganismGroupsAndNamesWithTheirGroup()
+    Public Sub OrganismGroups()
+        Sql("INSERT INTO organismgroup VALUES ('OG3', 'Viruses'), ('OG4', 'Parasites')")
+        Dim html As String = Lab("L1", "Action=OrganismGroups&Searchval=vir&rwNo=4")
+        Assert.Contains("InsertOrganismGroups('Viruses','OG3','4')", html)
+        Assert.DoesNotContain("OG4", html)
+    End Sub
+
+    <Fact>
+    Public Sub OrganismNamesWithTheirGroup()
         Sql("INSERT INTO organismgroup VALUES ('OG1', 'Bacteria'), ('OG2', 'Fungi');
             INSERT INTO organism VALUES ('OR1', 'E. coli', 'OG1'), ('OR2', 'Candida coli', 'OG2'), ('OR3', 'Klebsiella', 'OG1')")
-        Dim html As String = Lab("L1", "Action=OrganismGroups&Searchval=bact&rwNo=4")
-        Assert.Contains("InsertOrganismGroups('Bacteria','OG1','4')", html)
-        Assert.DoesNotContain("Fungi", html)
-        html = Lab("L1", "Action=OrganismNames&Searchval=coli&rwNo=2")
+        Dim html As String = Lab("L1", "Action=OrganismNames&Searchval=coli&rwNo=2")
         Assert.True(Lists(html, "InsertOrganismNames('Candida coli','OR2','OG2','Fungi','2')", "InsertOrganismNames('E. coli','OR1','OG1','Bacteria','2')"))
         Assert.DoesNotContain("OR3", html)
         html = Lab("L1", "Action=OrganismNames&Searchval=&rwNo=2&GroupName=Bacteria")
@@ -157,14 +173,19 @@ Public Class LookupTests
     End Sub
 
     <Fact>
-    Public Sub ReagentCategoriesAndItemsOfTheOutlet()
+    Public Sub ReagentGetMedCategory()
+        Sql("INSERT INTO medcategory VALUES ('MC3', 'Buffers', 'BF'), ('MC4', 'Controls', 'CT')")
+        Dim html As String = Lab("L1", "Action=ReagentGetMedCategory&sWord=buff")
+        Assert.Contains("InsertMedCategory('MC3','Buffers','BF')", html)
+        Assert.DoesNotContain("MC4", html)
+    End Sub
+
+    <Fact>
+    Public Sub ReagentItemsOfTheOutletAndCategory()
         Sql("INSERT INTO medcategory VALUES ('MC1', 'Reagents', 'RG'), ('MC2', 'Kits', 'KT');
             INSERT INTO item VALUES ('IT1', 'Glucose Reagent', 'GLRG', 'MC1', 'N', 0), ('IT2', 'Glucose Kit', 'GKIT', 'MC2', 'Y', 10), ('IT3', 'Glucose Strip', 'GSTR', 'MC1', 'N', 0);
             INSERT INTO outletstock VALUES ('O1', 'IT1'), ('O1', 'IT2'), ('O2', 'IT3')")
-        Dim html As String = Lab("L1", "Action=ReagentGetMedCategory&sWord=reag")
-        Assert.Contains("InsertMedCategory('MC1','Reagents','RG')", html)
-        Assert.DoesNotContain("MC2", html)
-        html = Lab("L1", "Action=ReagentWROutletMedCategory&sword=glucose&Oucode=O1&mc_code=&mode=DS")
+        Dim html As String = Lab("L1", "Action=ReagentWROutletMedCategory&sword=glucose&Oucode=O1&mc_code=&mode=DS")
         Assert.True(Lists(html, "FillMedList('Glucose Kit','IT2','MC2','Kits','GKIT','Y','10')", "FillMedList('Glucose Reagent','IT1','MC1'"))
         Assert.DoesNotContain("IT3", html)
         html = Lab("L1", "Action=ReagentWROutletMedCategory&sword=glucose&Oucode=O1&mc_code=MC1&mode=DS")
