@@ -199,7 +199,7 @@ Public Class LookupTests
             INSERT INTO item VALUES ('IT5', 'Gram Stain', 'GRX', 'MC5', 'N', 0), ('IT6', 'Giemsa GRX', 'GMS', 'MC5', 'N', 0);
             INSERT INTO outletstock VALUES ('O5', 'IT5'), ('O5', 'IT6')")
         Dim html As String = Lab("L1", "Action=ReagentWROutletMedCategory&sword=grx&Oucode=O5&mode=AL")
-        Assert.Contains(""">GRX</a>".Replace("GRX", "<span style='color:red'>grx</span>"), html)
+        Assert.Contains("""><span style='color:red'>grx</span></a>", html)
         Assert.DoesNotContain("IT6", html)
         html = Lab("L1", "Action=ReagentWROutletMedCategory&sword=grx&Oucode=O5&mode=DS")
         Assert.Contains("Giemsa <span style='color:red'>grx</span>", html)
