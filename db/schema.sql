@@ -48,7 +48,7 @@ CREATE TABLE patinsurance (pt_no text, in_code text, ins_policyno text);
 -- A bill: bmc_ipop O for an out-patient, bmc_cacr the pay type, bmc_ptcode the patient type.
 CREATE TABLE billmast (bmc_slno text PRIMARY KEY, bm_no text, bmd_date timestamp, ho_code text, mh_code text,
     pt_no text, ptc_name text, ptn_yearage int, ptn_monthage int, ptn_dayage int, bmc_ipop text, ip_no text,
-    bmc_ptcode text, bmc_cacr text, do_code text, cu_code text, ins_slno text, bmc_mlc text, bmc_donor text, bmc_remarks text);
+    bmc_ptcode text, bmc_cacr text, do_code text, cu_code text, ins_slno text, bmc_mlc text, bmc_donor text);
 -- A test on a bill: pd_code the main procedure, tsc_pdcodesub the test, laboutlet the lab doing it.
 -- ttc_pttype VV or VI, tsc_urgent H for high priority, tsc_entered Y (J when a machine entered it),
 -- tsc_printed B when blocked.

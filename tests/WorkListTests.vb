@@ -57,7 +57,7 @@ Public Class WorkListTests
         Dim html As String = Lab("LE4", "Action=AddendumEntryHome&Module=LR&Fdate=&Tdate=")
         Assert.Contains(">BE8</td>", html)
         Assert.DoesNotContain("BE9", html)
-        Assert.Contains("class='RemarksFlag'", html)
+        Assert.Contains("data-value='recheck' class='RemarksFlag'", html)
     End Sub
 
     <Fact>

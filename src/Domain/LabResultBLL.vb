@@ -27,7 +27,7 @@ Namespace Cylaza.Sysatro.CAS.Domain
             " testresult.pd_code, testresult.tsc_pdcodesub, test.pdc_desc, test.pdc_reptype, test.pdc_normtype," &
             " testresult.tsc_result, testresult.tsn_result, coalesce(testresult.tsc_machineresult, 'N') AS tsc_machineresult," &
             " coalesce(testresult.tsc_testoutside, 'N') AS testoutside, coalesce(testresult.tsc_testoutside, 'N') AS tsc_testoutside," &
-            " testresult.tsc_testoutsideremarks AS testoutsideremarks, billmast.bmc_remarks AS billremarks, testresult.bdc_remarks," &
+            " testresult.tsc_testoutsideremarks AS testoutsideremarks, testresult.bdc_remarks AS billremarks, testresult.bdc_remarks," &
             " testresult.bmc_cnt, test.pg_code, billmast.ip_no, billmast.do_code, coalesce(test.pdc_doubleverification, 'N') AS pdc_doubleverification" &
             " FROM billmast JOIN testresult ON testresult.bmc_slno = billmast.bmc_slno" &
             " JOIN procedures test ON test.pd_code = testresult.tsc_pdcodesub" &
