@@ -55,7 +55,7 @@ Partial Public Class LRAjaxRequest
                 sb.AppendLine("</Ul>")
             Else
                 sb.AppendLine("<Ul>")
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 sb.AppendLine("</Ul>")
             End If
 
@@ -86,7 +86,7 @@ Partial Public Class LRAjaxRequest
                 sb.AppendLine("</Ul>")
             Else
                 sb.AppendLine("<Ul>")
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 sb.AppendLine("</Ul>")
             End If
 
@@ -112,7 +112,7 @@ Partial Public Class LRAjaxRequest
                     sb.AppendLine("<li><a href=""javascript:InsertDoctor('" & JsArg(dr("DO_CODE").ToString.Trim) & "','" & JsArg(dr.Item("DOC_NAME").ToString.Trim) & "');"">" & HighlightMatch(dr.Item("DOC_NAME").ToString, sWord) & "</a></li>")
                 Next
             Else
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
             End If
             sb.AppendLine("</Ul>")
             Response.Write(sb.ToString)
@@ -136,7 +136,7 @@ Partial Public Class LRAjaxRequest
                     sb.AppendLine("<li><a href=""javascript:InsertNursingStation('" & JsArg(dr("NS_CODE").ToString.Trim) & "','" & JsArg(dr.Item("NSC_DESC").ToString.Trim) & "');"">" & HighlightMatch(dr.Item("NSC_DESC").ToString, sWord) & "</a></li>")
                 Next
             Else
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
             End If
             sb.AppendLine("</Ul>")
             Response.Write(sb.ToString)
@@ -158,7 +158,7 @@ Partial Public Class LRAjaxRequest
                     sb.AppendLine("<li><a href=""javascript:InsertSampleTypes('" & JsArg(dr("SM_CODE").ToString.Trim) & "','" & JsArg(dr.Item("SMC_DESC").ToString.Trim) & "');"">" & HighlightMatch(dr.Item("SMC_DESC").ToString, sWord) & "</a></li>")
                 Next
             Else
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
             End If
             sb.AppendLine("</Ul>")
             Response.Write(sb.ToString)
@@ -206,7 +206,7 @@ Partial Public Class LRAjaxRequest
                     sb.AppendLine("<li><a href=""javascript:InsertData('" & JsArg(dr("NVL_DESC").ToString.Trim) & "','" & JsArg(dr("NCH")) & "');"">" & HighlightMatch(dr.Item("NVL_DESC").ToString, sWord) & "</a></li>")
                 Next
             Else
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
             End If
             sb.AppendLine("</Ul>")
             Response.Write(sb.ToString)
@@ -230,7 +230,7 @@ Partial Public Class LRAjaxRequest
                     sb.AppendLine("<li><a href=""javascript:InsertProcedure('" & JsArg(dr("PDC_UNIT").ToString.Trim) & "','" & JsArg(CtrlId) & "');"">" & HighlightMatch(dr.Item("PDC_UNIT").ToString, sWord) & "</a></li>")
                 Next
             Else
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
             End If
             sb.AppendLine("</Ul>")
             Response.Write(sb.ToString)
@@ -256,7 +256,7 @@ Partial Public Class LRAjaxRequest
                 sb.AppendLine("</Ul>")
             Else
                 sb.AppendLine("<Ul>")
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 sb.AppendLine("</Ul>")
             End If
 
@@ -282,7 +282,7 @@ Partial Public Class LRAjaxRequest
                 sb.AppendLine("</Ul>")
             Else
                 sb.AppendLine("<Ul>")
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 sb.AppendLine("</Ul>")
             End If
 
@@ -310,7 +310,7 @@ Partial Public Class LRAjaxRequest
                 sb.AppendLine("</Ul>")
             Else
                 sb.AppendLine("<Ul>")
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 sb.AppendLine("</Ul>")
             End If
 

@@ -26,17 +26,17 @@ Partial Public Class LRAjaxRequest
             If dtDetails.Rows.Count > 0 Then
                 sb.AppendLine("<Ul>")
                 For Each drv As DataRow In dtDetails.Rows
-                    sb.AppendLine("<li><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertOrganismNames('" & JsArg(drv("ORC_DESC")) & "','" & JsArg(drv("OR_CODE")) & "','" & JsArg(drv("OG_CODE")) & "','" & JsArg(drv("ogc_desc")) & "','" & rwNo & "');" + """" + ">" + HighlightMatch(drv("ORC_DESC").ToString(), Searchval.Replace(".", "\."), Searchval) + "</a></li>")
+                    sb.AppendLine("<li><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertOrganismNames('" & JsArg(drv("ORC_DESC")) & "','" & JsArg(drv("OR_CODE")) & "','" & JsArg(drv("OG_CODE")) & "','" & JsArg(drv("ogc_desc")) & "','" & rwNo & "');" + """" + ">" + HighlightMatch(drv("ORC_DESC").ToString(), Regex.Escape(Searchval), Searchval) + "</a></li>")
                 Next
                 sb.AppendLine("</Ul>")
             Else
                 sb.AppendLine("<Ul>")
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 sb.AppendLine("</Ul>")
             End If
             Response.Write(sb.ToString())
         Catch ex As Exception
-            Response.Write(ex.Message)
+            Response.Write(HttpUtility.HtmlEncode(ex.Message))
         End Try
     End Sub
 
@@ -52,18 +52,18 @@ Partial Public Class LRAjaxRequest
             If dtDetails.Rows.Count > 0 Then
                 sb.AppendLine("<Ul>")
                 For Each drv As DataRow In dtDetails.Rows
-                    sb.AppendLine("<li><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertBloodGroop('" & JsArg(drv("grpname")) & "','" & JsArg(drv("BG_CODE")) & "','" & JsArg(drv("BGC_RHTYPE")) & "');" + """" + ">" + HighlightMatch(drv("grpname").ToString(), Searchval.Replace(".", "\."), Searchval) + "</a></li>")
+                    sb.AppendLine("<li><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertBloodGroop('" & JsArg(drv("grpname")) & "','" & JsArg(drv("BG_CODE")) & "','" & JsArg(drv("BGC_RHTYPE")) & "');" + """" + ">" + HighlightMatch(drv("grpname").ToString(), Regex.Escape(Searchval), Searchval) + "</a></li>")
                 Next
                 sb.AppendLine("</Ul>")
             Else
                 sb.AppendLine("<Ul>")
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 sb.AppendLine("</Ul>")
             End If
             Response.Write(sb.ToString())
         Catch ex As Exception
             sb.Clear()
-            sb.AppendLine("<li><a><span style='color:red'>Error Occured</span></a><li>")
+            sb.AppendLine("<li><a><span style='color:red'>Error Occured</span></a></li>")
             oGenfunction.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
             Response.Write(sb.ToString())
         End Try
@@ -88,16 +88,16 @@ Partial Public Class LRAjaxRequest
             sb.AppendLine("<Ul>")
             If dt.Rows.Count > 0 Then
                 For Each drType As DataRow In dt.Rows
-                    sb.AppendLine("<li><a href=" + """" + "javascript:InsertReport('" + JsArg(drType("DF_CODE").ToString().Trim()) + "','" + JsArg(drType("DFC_DESC").ToString().Trim()) + "','" + JsArg(drType("DFC_HEAD").ToString().Trim()) + "','" + JsArg(drType("DFC_DETAILS").ToString().Trim()) + "');" + """" + ">" + HighlightMatch(drType("DFC_DESC").ToString(), sWord.Replace(".", "\.").Replace("'", "\'"), sWord) + "</a></li>")
+                    sb.AppendLine("<li><a href=" + """" + "javascript:InsertReport('" + JsArg(drType("DF_CODE").ToString().Trim()) + "','" + JsArg(drType("DFC_DESC").ToString().Trim()) + "','" + JsArg(drType("DFC_HEAD").ToString().Trim()) + "','" + JsArg(drType("DFC_DETAILS").ToString().Trim()) + "');" + """" + ">" + HighlightMatch(drType("DFC_DESC").ToString(), Regex.Escape(sWord), sWord) + "</a></li>")
                 Next
             Else
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
             End If
             sb.AppendLine("</Ul>")
             Response.Write(sb.ToString())
         Catch exp As Exception
             sb.Clear()
-            sb.AppendLine("<li><a><span style='color:red'>Error Occured</span></a><li>")
+            sb.AppendLine("<li><a><span style='color:red'>Error Occured</span></a></li>")
             Dim oGenFunction As New GenFunction
             oGenFunction.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + exp.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, exp, "", "")
             Response.Write(sb.ToString())
@@ -113,14 +113,14 @@ Partial Public Class LRAjaxRequest
         Dim oGenfunction As New GenFunction
         Try
             sb.AppendLine("<Ul>")
-            sb.AppendLine("<li><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertResultTypes('Sensitive','S','" & JsArg(CurTableName) & "','" & JsArg(rowIndex) & "','" & JsArg(cellIndex) & "');" + """" + ">" + HighlightMatch("Sensitive", Searchval.Replace(".", "\."), Searchval) + "</a></li>")
-            sb.AppendLine("<li><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertResultTypes('Resistant','R','" & JsArg(CurTableName) & "','" & JsArg(rowIndex) & "','" & JsArg(cellIndex) & "');" + """" + ">" + HighlightMatch("Resistant", Searchval.Replace(".", "\."), Searchval) + "</a></li>")
-            sb.AppendLine("<li nowrap><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertResultTypes('Moderatly Sensitive','MS','" & JsArg(CurTableName) & "','" & JsArg(rowIndex) & "','" & JsArg(cellIndex) & "');" + """" + ">" + HighlightMatch("Moderatly Sensitive", Searchval.Replace(".", "\."), Searchval) + "</a></li>")
+            sb.AppendLine("<li><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertResultTypes('Sensitive','S','" & JsArg(CurTableName) & "','" & JsArg(rowIndex) & "','" & JsArg(cellIndex) & "');" + """" + ">" + HighlightMatch("Sensitive", Regex.Escape(Searchval), Searchval) + "</a></li>")
+            sb.AppendLine("<li><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertResultTypes('Resistant','R','" & JsArg(CurTableName) & "','" & JsArg(rowIndex) & "','" & JsArg(cellIndex) & "');" + """" + ">" + HighlightMatch("Resistant", Regex.Escape(Searchval), Searchval) + "</a></li>")
+            sb.AppendLine("<li nowrap><a href='javascript:void(0)' onclick=" + """" + "javascript:InsertResultTypes('Moderatly Sensitive','MS','" & JsArg(CurTableName) & "','" & JsArg(rowIndex) & "','" & JsArg(cellIndex) & "');" + """" + ">" + HighlightMatch("Moderatly Sensitive", Regex.Escape(Searchval), Searchval) + "</a></li>")
             sb.AppendLine("</Ul>")
             Response.Write(sb.ToString())
         Catch ex As Exception
             sb.Clear()
-            sb.AppendLine("<li><a><span style='color:red'>Error Occured</span></a><li>")
+            sb.AppendLine("<li><a><span style='color:red'>Error Occured</span></a></li>")
             oGenfunction.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + ex.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, ex, "", "")
             Response.Write(sb.ToString())
         End Try
@@ -147,16 +147,19 @@ Partial Public Class LRAjaxRequest
             sb.AppendLine("<Ul>")
             If dt.Rows.Count > 0 Then
                 For Each drType As DataRow In dt.Rows
-                    sb.AppendLine("<li><a href=" + """" + "javascript:InsertAntibiotics('" + JsArg(drType("AN_CODE").ToString().Trim()) + "','" + JsArg(drType("ANC_DESC").ToString().Trim()) + "','" + JsArg(ctrl1) + "');" + """" + ">" + HighlightMatch(drType("ANC_DESC").ToString(), sFilter.Replace(".", "\.").Replace("'", "\'"), sFilter) + "</a></li>")
+                    sb.AppendLine("<li><a href=" + """" + "javascript:InsertAntibiotics('" + JsArg(drType("AN_CODE").ToString().Trim()) + "','" + JsArg(drType("ANC_DESC").ToString().Trim()) + "','" + JsArg(ctrl1) + "');" + """" + ">" + HighlightMatch(drType("ANC_DESC").ToString(), Regex.Escape(sFilter), sFilter) + "</a></li>")
                 Next
             Else
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
             End If
             sb.AppendLine("</Ul>")
             Response.Write(sb.ToString())
         Catch exp As Exception
+            sb.Clear()
+            sb.AppendLine("<li><a><span style='color:red'>Error Occured</span></a></li>")
             Dim oGenFunction As New GenFunction
             oGenFunction.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + exp.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, exp, "", "")
+            Response.Write(sb.ToString())
         End Try
     End Sub
 
@@ -177,16 +180,19 @@ Partial Public Class LRAjaxRequest
             sb.AppendLine("<Ul>")
             If dt.Rows.Count > 0 Then
                 For Each drType As DataRow In dt.Rows
-                    sb.AppendLine("<li><a href=" + """" + "javascript:InsertMultiHospital('" + JsArg(drType("MultiHospitalName").ToString().Trim()) + "','" + JsArg(drType("MH_Code").ToString().Trim()) + "');" + """" + ">" + HighlightMatch(drType("MultiHospitalName").ToString(), sFilter.Replace(".", "\.").Replace("'", "\'"), sFilter) + "</a></li>")
+                    sb.AppendLine("<li><a href=" + """" + "javascript:InsertMultiHospital('" + JsArg(drType("MultiHospitalName").ToString().Trim()) + "','" + JsArg(drType("MH_Code").ToString().Trim()) + "');" + """" + ">" + HighlightMatch(drType("MultiHospitalName").ToString(), Regex.Escape(sFilter), sFilter) + "</a></li>")
                 Next
             Else
-                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                sb.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
             End If
             sb.AppendLine("</Ul>")
             Response.Write(sb.ToString())
         Catch exp As Exception
+            sb.Clear()
+            sb.AppendLine("<li><a><span style='color:red'>Error Occured</span></a></li>")
             Dim oGenFunction As New GenFunction
             oGenFunction.AddToLogFile("Method : " + System.Reflection.MethodBase.GetCurrentMethod().Name + " , Exception: " + exp.Message + " Exception Path : " + System.Web.HttpContext.Current.Request.RawUrl, exp, "", "")
+            Response.Write(sb.ToString())
         End Try
     End Sub
 

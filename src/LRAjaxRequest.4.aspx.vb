@@ -45,7 +45,7 @@ Partial Public Class LRAjaxRequest
             End If
             ' The group list ends up as a quoted, comma-separated list for an SQL IN clause. An
             ' empty result stops the method at the "Procedure Group Not Found" check below.
-            ProcGroupCode = Session("PgCode")
+            ProcGroupCode = Convert.ToString(Session("PgCode"))
             If ProcGroupCode.Trim = "ALL" Then
                 DtProcdureGroup = ObjLR.GetProcedureGroups(Request("Module"), Session("UserCode"))
                 ProcGroupCode = ""
@@ -128,7 +128,7 @@ Partial Public Class LRAjaxRequest
 
                     Case "SW"
                         If Request("NumWise").Trim.Length > 0 Then
-                            SbCondn = SbCondn + " and testresult.smc_slno ='" + Request("NumWise").Replace("'", "''") + "' "
+                            SbCondn = SbCondn + " and testresult.smc_slno ='" + Request("NumWise").Trim.Replace("'", "''") + "' "
                         End If
                     Case "SR"
                         If Request("NumWise").Trim.Length > 0 Then

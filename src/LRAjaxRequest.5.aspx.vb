@@ -104,7 +104,7 @@ Partial Public Class LRAjaxRequest
                 Dim iVoucher As Integer = 0
                 For Each drv As DataRow In dtBlockPtnum.Select()
                     stbActivity.AppendLine("<tr>")
-                    stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='4'><table class='Pthead' style='border-spacing:initial' width='100%'><tr><td style='width:50% !important'>Patient ID :<b> " & drv("pt_No") & "</td><td style='width:50% !important'>Name :<b> " & drv("ptc_name") & "</b></td></tr></table></td>")
+                    stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='4'><table class='Pthead' style='border-spacing:initial' width='100%'><tr><td style='width:50% !important'>Patient ID :<b> " & HtmlText(drv("pt_No")) & "</td><td style='width:50% !important'>Name :<b> " & HtmlText(drv("ptc_name")) & "</b></td></tr></table></td>")
                     stbActivity.AppendLine("</tr>")
                     stbActivity.AppendLine("</thead>")
                     stbActivity.AppendLine("<tbody>")
@@ -119,15 +119,15 @@ Partial Public Class LRAjaxRequest
                     If BillArry.Count > 0 Then
                         For Each drBill As DataRow In BillArry
                             stbActivity.AppendLine("<tr>")
-                            stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='4'><table style='border-spacing:initial' class='BillHead' width='100%'><tr><td style='width: 50% !important;'>Bill# :<b> " & drBill("bm_no") & "</b></td><td style='width: 50% !important;'>Bill Date :<b> " & CDate(drBill("bmd_date")).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "</b></td></tr></table></td>")
+                            stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='4'><table style='border-spacing:initial' class='BillHead' width='100%'><tr><td style='width: 50% !important;'>Bill# :<b> " & HtmlText(drBill("bm_no")) & "</b></td><td style='width: 50% !important;'>Bill Date :<b> " & CDate(drBill("bmd_date")).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "</b></td></tr></table></td>")
                             stbActivity.AppendLine("</tr>")
                             For Each drvBlockPt As DataRow In dtblLab.Select("bmc_slno='" & drBill("bmc_slno") & "'")
                                 iVoucher = iVoucher + 1
                                 stbActivity.AppendLine("<tr style='font-size:12px;'>")
                                 stbActivity.AppendLine("<td style='text-align:center;'>" & iVoucher & "</td>")
-                                stbActivity.AppendLine("<td style=''><div class='Trimchar'>" & (drvBlockPt("MainTest")) & "</div></td>")
-                                stbActivity.AppendLine("<td style=''><div class='Trimchar'>" & (drvBlockPt("pdc_desc")) & "</div></td>")
-                                stbActivity.AppendLine("<td style='text-align:right' > <input type='button' title='Block result print' style='margin-top: 1px;margin-bottom: 1px;width:100px' data-Ptname='" & drvBlockPt("ptc_name") & "' data-test='" & drvBlockPt("tsc_pdcodesub") & "' data-PatId='" & drvBlockPt("pt_no") & "' data-bmcslno='" & drvBlockPt("bmc_slno") & "' data-bmno='" & drvBlockPt("bm_no") & "' data-pdcode='" & drvBlockPt("pd_code") & "' data-TestName='" & drvBlockPt("pdc_desc") & "' data-bmccnt='" & drvBlockPt("bmc_cnt") & "' class='btnBlock NewButton  sub" + drvBlockPt("bm_no") + "' value='Block'  /></td>")
+                                stbActivity.AppendLine("<td style=''><div class='Trimchar'>" & HtmlText(drvBlockPt("MainTest")) & "</div></td>")
+                                stbActivity.AppendLine("<td style=''><div class='Trimchar'>" & HtmlText(drvBlockPt("pdc_desc")) & "</div></td>")
+                                stbActivity.AppendLine("<td style='text-align:right' > <input type='button' title='Block result print' style='margin-top: 1px;margin-bottom: 1px;width:100px' data-Ptname='" & HtmlText(drvBlockPt("ptc_name")) & "' data-test='" & HtmlText(drvBlockPt("tsc_pdcodesub")) & "' data-PatId='" & HtmlText(drvBlockPt("pt_no")) & "' data-bmcslno='" & HtmlText(drvBlockPt("bmc_slno")) & "' data-bmno='" & HtmlText(drvBlockPt("bm_no")) & "' data-pdcode='" & HtmlText(drvBlockPt("pd_code")) & "' data-TestName='" & HtmlText(drvBlockPt("pdc_desc")) & "' data-bmccnt='" & HtmlText(drvBlockPt("bmc_cnt")) & "' class='btnBlock NewButton  sub" + HtmlText(drvBlockPt("bm_no")) + "' value='Block'  /></td>")
                                 stbActivity.AppendLine("</tr>")
                             Next
                         Next
@@ -151,7 +151,7 @@ Partial Public Class LRAjaxRequest
                 Dim iVoucher As Integer = 0
                 For Each drv As DataRow In dtBlockPtnum.Select()
                     stbActivity.AppendLine("<tr>")
-                    stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='6'><table style='border-spacing:initial' class='Pthead' width='100%'><tr><td style='width: 50% !important;'>Patient ID :<b> " & drv("pt_No") & "</td><td style='width: 50% !important;'>Name : <b>" & drv("ptc_name") & "</b></td></tr></table></td>")
+                    stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='6'><table style='border-spacing:initial' class='Pthead' width='100%'><tr><td style='width: 50% !important;'>Patient ID :<b> " & HtmlText(drv("pt_No")) & "</td><td style='width: 50% !important;'>Name : <b>" & HtmlText(drv("ptc_name")) & "</b></td></tr></table></td>")
                     stbActivity.AppendLine("</tr>")
 
                     Dim dvBill As New DataView(dtblLab)
@@ -167,14 +167,14 @@ Partial Public Class LRAjaxRequest
                     If BillArry.Count > 0 Then
                         For Each drBill As DataRow In BillArry
                             stbActivity.AppendLine("<tr>")
-                            stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='6'><table style='border-spacing:initial' class='BillHead'  width='100%'><tr><td style='width: 10%;'>Bill# : <b>" & drBill("bm_no") & "</b></td><td style='width: 55%;'>Bill Date :<b> " & CDate(drBill("bmd_date")).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "</b></td></tr></table></td>")
+                            stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='6'><table style='border-spacing:initial' class='BillHead'  width='100%'><tr><td style='width: 10%;'>Bill# : <b>" & HtmlText(drBill("bm_no")) & "</b></td><td style='width: 55%;'>Bill Date :<b> " & CDate(drBill("bmd_date")).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "</b></td></tr></table></td>")
                             stbActivity.AppendLine("</tr>")
                             For Each drvBlockPt As DataRow In dtblLab.Select("bmc_slno='" & drBill("bmc_slno") & "'")
                                 iVoucher = iVoucher + 1
                                 stbActivity.AppendLine("<tr>")
                                 stbActivity.AppendLine("<td style='text-align:center;'>" & iVoucher & "</td>")
-                                stbActivity.AppendLine("<td style=''><div class='Trimchar'>" & (drvBlockPt("pdc_desc")) & "</div></td>")
-                                stbActivity.AppendLine("<td><div class='Trimchar'>" & drvBlockPt("RBC_REASON") & "</div></td>")
+                                stbActivity.AppendLine("<td style=''><div class='Trimchar'>" & HtmlText(drvBlockPt("pdc_desc")) & "</div></td>")
+                                stbActivity.AppendLine("<td><div class='Trimchar'>" & HtmlText(drvBlockPt("RBC_REASON")) & "</div></td>")
                                 Dim RegUser As String = ""
                                 If Not IsDBNull(drvBlockPt("BlockUser")) Then
                                     RegUser = drvBlockPt("BlockUser")
@@ -184,9 +184,9 @@ Partial Public Class LRAjaxRequest
                                 If Not IsDBNull(drvBlockPt("RBD_BLOCKDATE")) Then
                                     Task_Date = CDate(drvBlockPt("RBD_BLOCKDATE")).ToString("dd/MM/yyyy hh:mm tt", System.Globalization.CultureInfo.InvariantCulture)
                                 End If
-                                stbActivity.AppendLine("<td>" + RegUser + "</td>")
+                                stbActivity.AppendLine("<td>" + HtmlText(RegUser) + "</td>")
                                 stbActivity.AppendLine("<td style='white-space:nowrap !important;'>" + Task_Date + "</td>")
-                                stbActivity.AppendLine("<td style='text-align:right'> <input type='button' title='Unblock result print' style='margin-top: 1px;margin-bottom: 1px;width:100px' tooltip='block'   data-Ptname='" & drvBlockPt("ptc_name") & "' data-test='" & drvBlockPt("tsc_pdcodesub") & "' data-PatId='" & drvBlockPt("pt_no") & "' data-bmcslno='" & drvBlockPt("bmc_slno") & "' data-bmno='" & drvBlockPt("bm_no") & "' data-pdcode='" & drvBlockPt("pd_code") & "' data-TestName='" & drvBlockPt("pdc_desc") & "' data-bmccnt='" & drvBlockPt("bmc_cnt") & "'  class='btnUnBlock NewButton sub" + drBill("bm_no") + "' value='Unblock'  /></td>")
+                                stbActivity.AppendLine("<td style='text-align:right'> <input type='button' title='Unblock result print' style='margin-top: 1px;margin-bottom: 1px;width:100px' tooltip='block'   data-Ptname='" & HtmlText(drvBlockPt("ptc_name")) & "' data-test='" & HtmlText(drvBlockPt("tsc_pdcodesub")) & "' data-PatId='" & HtmlText(drvBlockPt("pt_no")) & "' data-bmcslno='" & HtmlText(drvBlockPt("bmc_slno")) & "' data-bmno='" & HtmlText(drvBlockPt("bm_no")) & "' data-pdcode='" & HtmlText(drvBlockPt("pd_code")) & "' data-TestName='" & HtmlText(drvBlockPt("pdc_desc")) & "' data-bmccnt='" & HtmlText(drvBlockPt("bmc_cnt")) & "'  class='btnUnBlock NewButton sub" + HtmlText(drBill("bm_no")) + "' value='Unblock'  /></td>")
                                 stbActivity.AppendLine("</tr>")
                             Next
                         Next
@@ -238,7 +238,7 @@ Partial Public Class LRAjaxRequest
                 stbActivity.AppendLine("</Ul>")
             Else
                 stbActivity.AppendLine("<Ul>")
-                stbActivity.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                stbActivity.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 stbActivity.AppendLine("</Ul>")
             End If
 

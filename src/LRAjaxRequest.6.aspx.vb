@@ -58,11 +58,11 @@ Partial Class LRAjaxRequest
             strResult.AppendLine("      </tr>                ")
             strResult.AppendLine("     </thead>              ")
             strResult.AppendLine("     <tbody>")
-            strResult.AppendLine("      <tr> ")
 
-            If dtbDiagnosis.Rows.Count > 0 Then
+            If Not IsNothing(dtbDiagnosis) AndAlso dtbDiagnosis.Rows.Count > 0 Then
                 For Each Row As DataRow In dtbDiagnosis.Select
                     Count = Count + 1
+                    strResult.AppendLine("      <tr> ")
                     strResult.AppendLine("<td>" & Count & "</td>")
                     strResult.AppendLine("<td>" & HttpUtility.HtmlEncode(Convert.ToString(Row("DOCNAME"))) & "</td>")
                     strResult.AppendLine("<td>" & HttpUtility.HtmlEncode(Convert.ToString(Row("DIAGNOSIS"))) & "</td>")
@@ -80,11 +80,11 @@ Partial Class LRAjaxRequest
                     strResult.AppendLine("</tr>")
 
                 Next
-                If Count = 0 Then
-                    strResult.AppendLine("<tr style='cursor:default'>")
-                    strResult.AppendLine("<td colspan='6' style='text-align:left'>No Data Found !</td>")
-                    strResult.AppendLine("</tr>")
-                End If
+            End If
+            If Count = 0 Then
+                strResult.AppendLine("<tr style='cursor:default'>")
+                strResult.AppendLine("<td colspan='6' style='text-align:left'>No Data Found !</td>")
+                strResult.AppendLine("</tr>")
             End If
 
             strResult.AppendLine("        </tbody></table>")
@@ -124,12 +124,12 @@ Partial Class LRAjaxRequest
                     strResult.AppendLine("</tr>")
 
                 Next
+            End If
 
-                If CountOP = 0 Then
-                    strResult.AppendLine("<tr style='cursor:default'>")
-                    strResult.AppendLine("<td colspan='6' style='text-align:left'>No Data Found !</td>")
-                    strResult.AppendLine("</tr>")
-                End If
+            If CountOP = 0 Then
+                strResult.AppendLine("<tr style='cursor:default'>")
+                strResult.AppendLine("<td colspan='6' style='text-align:left'>No Data Found !</td>")
+                strResult.AppendLine("</tr>")
             End If
             strResult.AppendLine("        </tbody></table></div>")
 
@@ -147,10 +147,10 @@ Partial Class LRAjaxRequest
             strResult.AppendLine("      </tr>                ")
             strResult.AppendLine("     </thead>              ")
             strResult.AppendLine("     <tbody>")
+            ' Count still holds the inpatient row count, so it is reset here to number the
+            ' discharge rows from 1.
+            Count = 0
             If dtbDiagnosisSummary.Rows.Count > 0 Then
-                ' Count still holds the inpatient row count, so it is reset here to number the
-                ' discharge rows from 1.
-                Count = 0
                 For Each Row As DataRow In dtbDiagnosisSummary.Select
                     Count = Count + 1
                     strResult.AppendLine("      <tr> ")
@@ -170,12 +170,12 @@ Partial Class LRAjaxRequest
                     strResult.AppendLine("</tr>")
 
                 Next
+            End If
 
-                If Count = 0 Then
-                    strResult.AppendLine("<tr style='cursor:default'>")
-                    strResult.AppendLine("<td colspan='6' style='text-align:left'>No Data Found !</td>")
-                    strResult.AppendLine("</tr>")
-                End If
+            If Count = 0 Then
+                strResult.AppendLine("<tr style='cursor:default'>")
+                strResult.AppendLine("<td colspan='6' style='text-align:left'>No Data Found !</td>")
+                strResult.AppendLine("</tr>")
             End If
             strResult.AppendLine("        </tbody></table></div>")
             strResult.AppendLine("</div>  ")
@@ -216,14 +216,14 @@ Partial Class LRAjaxRequest
                 strResult.AppendLine("</Ul>")
             Else
                 strResult.AppendLine("<Ul>")
-                strResult.AppendLine("<li><a><span style='color:red'>No Data Found</span></a><li>")
+                strResult.AppendLine("<li><a><span style='color:red'>No Data Found</span></a></li>")
                 strResult.AppendLine("</Ul>")
             End If
             Response.Write(strResult.ToString)
         Catch ex As Exception
             ' Unlike the other methods, a failure here writes the exception message to the
             ' response instead of the log file.
-            Response.Write(ex.Message)
+            Response.Write(HttpUtility.HtmlEncode(ex.Message))
         End Try
     End Sub
 

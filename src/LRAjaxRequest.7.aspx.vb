@@ -64,7 +64,7 @@ Partial Public Class LRAjaxRequest
             End If
             ' PgCode comes from the session and is turned into a quoted, comma-separated SQL list
             ' for GetTestResult.
-            pgcode = CType(Session("PgCode"), String)
+            pgcode = Convert.ToString(Session("PgCode"))
             ' "ALL" expands to the procedure groups returned for this module and user. For
             ' example, rows A and B give 'A','B'. No rows give an empty string, which stops the
             ' method below.
@@ -140,13 +140,13 @@ Partial Public Class LRAjaxRequest
 
                     Case "SW"
                         If Request("NumWise").Trim.Length > 0 Then
-                            PatWiseWhere = PatWiseWhere & " and testresult.smc_slno ='" & Request("NumWise").Replace("'", "''") & "' "
+                            PatWiseWhere = PatWiseWhere & " and testresult.smc_slno ='" & Request("NumWise").Trim.Replace("'", "''") & "' "
 
                         End If
 
                     Case "WW"
                         If Request("NumWise").Trim.Length > 0 Then
-                            PatWiseWhere = PatWiseWhere & " and testresult.TSC_WORKLISTNO  ='" & Request("NumWise").Replace("'", "''") & "' "
+                            PatWiseWhere = PatWiseWhere & " and testresult.TSC_WORKLISTNO  ='" & Request("NumWise").Trim.Replace("'", "''") & "' "
                         End If
                     Case "SR"
                         If Request("NumWise").Trim.Length > 0 Then
@@ -504,10 +504,10 @@ Partial Public Class LRAjaxRequest
             sbHtml.AppendLine("<div id='DivLegendBar'>")
             sbHtml.AppendLine("<div><img src='../img/vip.png' alt='VIP' />")
             sbHtml.AppendLine(" <span ")
-            sbHtml.AppendLine("  style='cursor: pointer;' class='Datacount'>" & TotVip & "</span></div></div>")
+            sbHtml.AppendLine("  style='cursor: pointer;' class='Datacount'>" & TotVip & "</span></div>")
             sbHtml.AppendLine(" <div><img src='../img/vvip.png' alt='VVIP' />")
             sbHtml.AppendLine("        <span ")
-            sbHtml.AppendLine("            style='cursor: pointer;' class='Datacount'>" & TotVVip & "</span></div></div>")
+            sbHtml.AppendLine("            style='cursor: pointer;' class='Datacount'>" & TotVVip & "</span></div>")
             sbHtml.AppendLine("<div> <div id='DivOP' title='OP Requests' class='OP Legend '>")
             sbHtml.AppendLine("        OP<span  ")
             sbHtml.AppendLine("style='cursor: pointer;margin-top: -20px;margin-left: 9px;' class='Datacount'>" & TotOP & "</span></div></div>")
@@ -531,7 +531,7 @@ Partial Public Class LRAjaxRequest
 
             sbHtml.AppendLine("  </div>")
 
-            sbHtml.AppendLine("<div style='float: left;'> <div title='MLC Results'  style=' padding: 2px 4px;    BACKGROUND-COLOR: #4DA744;' class='Legend '>MLC</div><div>")
+            sbHtml.AppendLine("<div style='float: left;'> <div title='MLC Results'  style=' padding: 2px 4px;    BACKGROUND-COLOR: #4DA744;' class='Legend '>MLC</div></div>")
             sbHtml.AppendLine("<div style='float: left;'> <img  src='../Img/umbrella.png' style='float: left;MARGIN-LEFT: 17px;'  title='Insured indication' /></div>")
             sbHtml.AppendLine("<div><img style='float:right;background-color: rgba(0, 0, 0, 0.35);border-radius: 13px;height: 20px;width: 20px;' src='../LabResult/Img/DonorIndication.png'  title='Donor indication' /></div>")
 

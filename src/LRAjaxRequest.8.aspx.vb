@@ -24,14 +24,14 @@ Partial Public Class LRAjaxRequest : Inherits System.Web.UI.Page
             If _theaterdt.Rows.Count > 0 Then
                 _sre.AppendLine("<Ul>")
                 For Each _row As DataRow In _theaterdt.Rows
-                    _sre.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertDoctors('" & _row("DOC_NAME") & "','" & _row("DO_CODE") & "');"">" &
-                            Text.RegularExpressions.Regex.Replace(_row("DOC_NAME").ToString(), Text.RegularExpressions.Regex.Escape(Searchval), "<span style='color:red'>" + Searchval + "</span>", Text.RegularExpressions.RegexOptions.IgnoreCase) & "</a></li>")
+                    _sre.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertDoctors('" & JsArg(_row("DOC_NAME")) & "','" & JsArg(_row("DO_CODE")) & "');"">" &
+                            HighlightMatch(_row("DOC_NAME").ToString(), Searchval) & "</a></li>")
                 Next
                 _sre.AppendLine("</Ul>")
             End If
             Response.Write(_sre.ToString)
         Catch ex As Exception
-            Response.Write(ex.Message)
+            Response.Write(HttpUtility.HtmlEncode(ex.Message))
         End Try
     End Sub
 
@@ -46,11 +46,10 @@ Partial Public Class LRAjaxRequest : Inherits System.Web.UI.Page
                 For Each Dr As DataRow In dt.Rows
                     sbSearchRes.AppendLine("<li><a href=""javascript:InsertMedCategory('" & Dr("MC_CODE").ToString().Trim & "','" & Dr("MCC_DESC").ToString().Trim.Replace("'", "\'") & "','" &
                                           Dr("MCC_ALIAS").ToString().Trim.Replace("'", "\'") & "');"">" &
-                        System.Text.RegularExpressions.Regex.Replace(Dr("MCC_DESC").ToString, System.Text.RegularExpressions.Regex.Escape(sWord), "<span style='color:red'>" + sWord + "</span>",
-                        System.Text.RegularExpressions.RegexOptions.IgnoreCase) & "</a></li>")
+                        HighlightMatch(Dr("MCC_DESC").ToString, sWord) & "</a></li>")
                 Next
             Else
-                sbSearchRes.AppendLine("<li><a><span style='color:red'>No Category Found</span></a><li>")
+                sbSearchRes.AppendLine("<li><a><span style='color:red'>No Category Found</span></a></li>")
             End If
             sbSearchRes.AppendLine("</Ul>")
             Response.Write(sbSearchRes.ToString)
@@ -70,22 +69,22 @@ Partial Public Class LRAjaxRequest : Inherits System.Web.UI.Page
                 sSearchRes.AppendLine("<Ul>")
                 For Each Dr As DataRow In dt.Rows
                     If mode = "AL" Then
-                        sSearchRes.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:FillMedList('" & Dr("MedDesc") & "','" & Server.UrlEncode(Dr("MedCode")) & "','" & Server.UrlEncode(Dr("MC_CODE")) & "','" & Dr("MCC_DESC") & "','" & Dr("Itc_Alias") & "','" & Dr("ITC_BREAKABLE") & "','" & Dr("ITN_BREAKQTY") & "');"">" &
-                                Text.RegularExpressions.Regex.Replace(Dr("Itc_Alias").ToString(), Text.RegularExpressions.Regex.Escape(sword), "<span style='color:red'>" + sword + "</span>", Text.RegularExpressions.RegexOptions.IgnoreCase) & "</a></li>")
+                        sSearchRes.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:FillMedList('" & JsArg(Dr("MedDesc")) & "','" & Server.UrlEncode(Dr("MedCode")) & "','" & Server.UrlEncode(Dr("MC_CODE")) & "','" & JsArg(Dr("MCC_DESC")) & "','" & JsArg(Dr("Itc_Alias")) & "','" & JsArg(Dr("ITC_BREAKABLE")) & "','" & JsArg(Dr("ITN_BREAKQTY")) & "');"">" &
+                                HighlightMatch(Dr("Itc_Alias").ToString(), sword) & "</a></li>")
                     Else
-                        sSearchRes.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:FillMedList('" & Dr("MedDesc") & "','" & Server.UrlEncode(Dr("MedCode")) & "','" & Server.UrlEncode(Dr("MC_CODE")) & "','" & Dr("MCC_DESC") & "','" & Dr("Itc_Alias") & "','" & Dr("ITC_BREAKABLE") & "','" & Dr("ITN_BREAKQTY") & "');"">" &
-                       Text.RegularExpressions.Regex.Replace(Dr("MedDesc").ToString(), Text.RegularExpressions.Regex.Escape(sword), "<span style='color:red'>" + sword + "</span>", Text.RegularExpressions.RegexOptions.IgnoreCase) & "</a></li>")
+                        sSearchRes.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:FillMedList('" & JsArg(Dr("MedDesc")) & "','" & Server.UrlEncode(Dr("MedCode")) & "','" & Server.UrlEncode(Dr("MC_CODE")) & "','" & JsArg(Dr("MCC_DESC")) & "','" & JsArg(Dr("Itc_Alias")) & "','" & JsArg(Dr("ITC_BREAKABLE")) & "','" & JsArg(Dr("ITN_BREAKQTY")) & "');"">" &
+                       HighlightMatch(Dr("MedDesc").ToString(), sword) & "</a></li>")
                     End If
                 Next
                 sSearchRes.AppendLine("</Ul>")
             Else
                 sSearchRes.AppendLine("<Ul>")
-                sSearchRes.AppendLine("<li><a><span style='color:red'>No Items Found </span></a><li>")
+                sSearchRes.AppendLine("<li><a><span style='color:red'>No Items Found </span></a></li>")
                 sSearchRes.AppendLine("</Ul>")
             End If
             Response.Write(sSearchRes.ToString)
         Catch ex As Exception
-            Response.Write(ex.Message)
+            Response.Write(HttpUtility.HtmlEncode(ex.Message))
         End Try
     End Sub
 

@@ -41,7 +41,7 @@ Partial Class LRAjaxRequest
 
       '========================GET PROCEDURE GROUP
 
-      shCode = Session("PgCode")
+      shCode = Convert.ToString(Session("PgCode"))
 
       If shCode.Trim() = "ALL" Then
         dtProceduregrp = objbilling.GetProcedureGroups(Request.Item("Module"), Session("UserCode"))
@@ -97,11 +97,11 @@ Partial Class LRAjaxRequest
             End If
           Case "SW"
             If Request.Item("NumWise").Trim().Length > 0 Then
-              strwhere &= " And Testresult.Smc_Slno = '" & Request.Item("NumWise").Replace("'", "''") & "' "
+              strwhere &= " And Testresult.Smc_Slno = '" & Request.Item("NumWise").Trim().Replace("'", "''") & "' "
             End If
           Case "WW"
             If Request.Item("NumWise").Trim().Length > 0 Then
-              strwhere &= " And Testresult.Tsc_Worklistno = '" & Request.Item("NumWise").Replace("'", "''") & "' "
+              strwhere &= " And Testresult.Tsc_Worklistno = '" & Request.Item("NumWise").Trim().Replace("'", "''") & "' "
             End If
           Case "SR"
             If Request.Item("NumWise").Trim().Length > 0 Then
@@ -210,7 +210,7 @@ Partial Class LRAjaxRequest
       End If
 
       strwhere &= " And Testresult.Laboutlet = '" & Session("LbCode").ToString().Trim() & "' "
-      If (Request.Item("Fdate").Trim.Length > 0 And Request.Item("Tdate").Trim.Length > 0) Then
+      If Not IsNothing(Request.Item("Fdate")) AndAlso Not IsNothing(Request.Item("Tdate")) AndAlso Request.Item("Fdate").Trim.Length > 0 AndAlso Request.Item("Tdate").Trim.Length > 0 Then
         If Not IsNothing(Request.Item("Fdate")) And Not IsNothing(Request.Item("Tdate")) Then
           If (Not GF.ConvertToDate(Request.Item("Fdate").Trim(), FDate, "dd/MM/yyyy")) Then
             FDate = DateTime.Now.AddDays(-15)
@@ -327,6 +327,7 @@ Partial Class LRAjaxRequest
 
           Else
             sbData.AppendLine("<td ></td>")
+            strprocname = ""
           End If
           Dim strTestcode As String = ""
           strTestcode = dsrow.Item("Pdc_Desc").ToString().Trim()
@@ -407,17 +408,17 @@ Partial Class LRAjaxRequest
 
           Dim StrInfectionFlag As String = ""
           If dsrow.Item("InfectStatus") = "VL" Then
-            StrInfectionFlag = "<div class='InfectionFlag' ><img id='imgalert' class='Vulnerable'  src='../img/Diseases.png' alt='alert img' width='16px' >"
+            StrInfectionFlag = "<div class='InfectionFlag' ><img id='imgalert' class='Vulnerable'  src='../img/Diseases.png' alt='alert img' width='16px' ></div>"
 
           End If
 
           If dsrow.Item("InfectStatus") = "CN" Then
-            StrInfectionFlag = "<div class='InfectionFlag'><img id='imgalert' class='Vulnerable Contagious' src='../img/Diseases.png' alt='alert img' width='16px'>"
+            StrInfectionFlag = "<div class='InfectionFlag'><img id='imgalert' class='Vulnerable Contagious' src='../img/Diseases.png' alt='alert img' width='16px'></div>"
           End If
 
           If dsrow.Item("Bdc_Remarks").ToString() <> "" Then
 
-            StrInfectionFlag = "<img src='../img/remarks.png' id='imgRemarks' data-value='" & HttpUtility.HtmlEncode(dsrow.Item("BillRemarks").ToString()) & "' class='RemarksFlag' runat='server' style='float:right;' />"
+            StrInfectionFlag &= "<img src='../img/remarks.png' id='imgRemarks' data-value='" & HttpUtility.HtmlEncode(dsrow.Item("BillRemarks").ToString()) & "' class='RemarksFlag' runat='server' style='float:right;' />"
 
           End If
 
@@ -437,12 +438,12 @@ Partial Class LRAjaxRequest
           sbData.AppendLine("</tr>")
 
         Next
+      End If
 
-        If intSlNo = 0 Then
-          sbData.AppendLine("<tr>")
-          sbData.AppendLine("<td colspan='19' style='text-align:center'>No Results !</td>")
-          sbData.AppendLine("</tr>")
-        End If
+      If intSlNo = 0 Then
+        sbData.AppendLine("<tr>")
+        sbData.AppendLine("<td colspan='19' style='text-align:center'>No Results !</td>")
+        sbData.AppendLine("</tr>")
       End If
 
       sbData.AppendLine("</tbody></table>")
@@ -532,6 +533,7 @@ Partial Class LRAjaxRequest
     Catch ex As Exception
       Dim gfMessage As New GenFunction
       gfMessage.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+      Response.Write("Failed To Load Verification Home! Please Check Error Log !")
     End Try
   End Sub
 

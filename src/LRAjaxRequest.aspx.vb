@@ -51,7 +51,7 @@ Partial Public Class LRAjaxRequest
 
             Dim mainproc As String = ""
 
-            Dim pgCode As String = Session("PgCode")
+            Dim pgCode As String = Convert.ToString(Session("PgCode"))
             Dim temptab As New DataTable
 
             If pgCode.Trim = "ALL" Then
@@ -105,11 +105,11 @@ Partial Public Class LRAjaxRequest
                         End If
                     Case "SW"
                         If Request("NumWise").Trim.Length > 0 Then
-                            foruse = foruse & " and testresult.smc_slno ='" & Request("NumWise").Replace("'", "''") & "' "
+                            foruse = foruse & " and testresult.smc_slno ='" & Request("NumWise").Trim.Replace("'", "''") & "' "
                         End If
                     Case "WW"
                         If Request("NumWise").Trim.Length > 0 Then
-                            foruse = foruse & " and testresult.TSC_WORKLISTNO  ='" & Request("NumWise").Replace("'", "''") & "' "
+                            foruse = foruse & " and testresult.TSC_WORKLISTNO  ='" & Request("NumWise").Trim.Replace("'", "''") & "' "
                         End If
                     Case "SR"
                         If Request("NumWise").Trim.Length > 0 Then
@@ -199,7 +199,7 @@ Partial Public Class LRAjaxRequest
             Dim toDate = Request("Tdate")
 
 
-            If fromDate.Trim.Length > 0 And toDate.Trim.Length > 0 Then
+            If Not IsNothing(fromDate) AndAlso Not IsNothing(toDate) AndAlso fromDate.Trim.Length > 0 AndAlso toDate.Trim.Length > 0 Then
                 If Tmpfun.ConvertToDate(fromDate, b, "dd/MM/yyyy") = False Then
                     Response.Write("Invalid From Date")
                     Exit Sub
@@ -342,6 +342,7 @@ Partial Public Class LRAjaxRequest
 
                     Else
                         sb.AppendLine("<td ></td>")
+                        mainproc = ""
                     End If
 
                     Dim testname1 As String = ""
@@ -432,15 +433,15 @@ Partial Public Class LRAjaxRequest
 
                     If drResult("InfectStatus") = "VL" Then
 
-                        InfectWarning = "<div class='InfectionFlag' ><img id='imgalert' class='Vulnerable'  src='../img/Diseases.png' alt='alert img' width='16px' >"
+                        InfectWarning = "<div class='InfectionFlag' ><img id='imgalert' class='Vulnerable'  src='../img/Diseases.png' alt='alert img' width='16px' ></div>"
                     End If
                     If drResult("InfectStatus") = "CN" Then
 
-                        InfectWarning = "<div class='InfectionFlag'><img id='imgalert' class='Vulnerable Contagious' src='../img/Diseases.png' alt='alert img' width='16px'>"
+                        InfectWarning = "<div class='InfectionFlag'><img id='imgalert' class='Vulnerable Contagious' src='../img/Diseases.png' alt='alert img' width='16px'></div>"
                     End If
                     If drResult("BillRemarks").ToString <> "" Then
 
-                        InfectWarning = "<img src='../img/remarks.png' id='imgRemarks' data-value='" & HttpUtility.HtmlEncode(drResult("BillRemarks").ToString) & "' class='RemarksFlag' runat='server' style='float:right;' />"
+                        InfectWarning &= "<img src='../img/remarks.png' id='imgRemarks' data-value='" & HttpUtility.HtmlEncode(drResult("BillRemarks").ToString) & "' class='RemarksFlag' runat='server' style='float:right;' />"
 
                     End If
                     sb.AppendLine("<td>" & ReportTypeText & "" & MechineResultImg & "" & InfectWarning & "</td>")
@@ -474,11 +475,11 @@ Partial Public Class LRAjaxRequest
                     sb.AppendLine("<td><input type='Button' id='btnresultEntry_" & HttpUtility.HtmlEncode(drResult("BMC_SLNO").ToString & drResult("TSC_PDCODESUB").ToString) & "' data-ptType='" & ptCat & "' data-PdCode='" & HttpUtility.HtmlEncode(drResult("PD_CODE").ToString.Trim) & "' data-BmcSlno='" & HttpUtility.HtmlEncode(drResult("BMC_SLNO").ToString.Trim) & "' data-SmcSlno='" & HttpUtility.HtmlEncode(drResult("smc_slno").ToString) & "' data-nametest='" & HttpUtility.HtmlEncode(drResult("PDC_DESC").ToString.Trim) & "' data-namemainproc='" & HttpUtility.HtmlEncode(mainproc) & "'  data-test='" & HttpUtility.HtmlEncode(drResult("TSC_PDCODESUB").ToString.Trim) & "' data-BmcCnt='" & HttpUtility.HtmlEncode(drResult("BMC_CNT").ToString.Trim) & "' data-Type='" & HttpUtility.HtmlEncode(ReportType.Trim) & "' data-pgcode='" & HttpUtility.HtmlEncode(drResult("PG_CODE").ToString.Trim) & "' class='NewButton' value='Result' style='margin-top: -1px;' /></td>")
                     sb.AppendLine("</tr>")
                 Next
-                If testCount = 0 Then
-                    sb.AppendLine("<tr>")
-                    sb.AppendLine("<td colspan='19' style='text-align:center'>No Results !</td>")
-                    sb.AppendLine("</tr>")
-                End If
+            End If
+            If testCount = 0 Then
+                sb.AppendLine("<tr>")
+                sb.AppendLine("<td colspan='19' style='text-align:center'>No Results !</td>")
+                sb.AppendLine("</tr>")
             End If
             sb.AppendLine("        </tbody></table>")
             sb.AppendLine("    </div>")
@@ -574,6 +575,7 @@ Partial Public Class LRAjaxRequest
         Catch ex As Exception
             Dim logfun As New GenFunction
             logfun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            Response.Write("Failed To Load Verification Home! Please Check Error Log !")
         End Try
     End Sub
 

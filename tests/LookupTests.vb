@@ -93,13 +93,14 @@ Public Class LookupTests
     <Fact>
     Public Sub OrganismNamesWithTheirGroup()
         Sql("INSERT INTO organismgroup VALUES ('OG1', 'Bacteria'), ('OG2', 'Fungi');
-            INSERT INTO organism VALUES ('OR1', 'E. coli', 'OG1'), ('OR2', 'Candida coli', 'OG2'), ('OR3', 'Klebsiella', 'OG1')")
+            INSERT INTO organism VALUES ('OR1', 'E. coli', 'OG1'), ('OR2', 'Candida coli', 'OG2'), ('OR3', 'Klebsiella', 'OG1'), ('OR4', 'Staph aureus (MRSA)', 'OG1')")
         Dim html As String = Lab("L1", "Action=OrganismNames&Searchval=coli&rwNo=2")
         Assert.True(Lists(html, "InsertOrganismNames('Candida coli','OR2','OG2','Fungi','2')", "InsertOrganismNames('E. coli','OR1','OG1','Bacteria','2')"))
         Assert.DoesNotContain("OR3", html)
         html = Lab("L1", "Action=OrganismNames&Searchval=&rwNo=2&GroupName=Bacteria")
         Assert.True(Lists(html, "'OR1'", "'OR3'"))
         Assert.DoesNotContain("OR2", html)
+        Assert.Contains("'OR4','OG1','Bacteria','2');"">Staph aureus <span style='color:red'>(mrs</span>A)", Lab("L1", "Action=OrganismNames&Searchval=(mrs&rwNo=2"))
     End Sub
 
     <Fact>
@@ -166,18 +167,21 @@ Public Class LookupTests
 
     <Fact>
     Public Sub SpecialityWiseDoctorsOfThatType()
-        Sql("INSERT INTO doctor VALUES ('DS1', 'Dr Kumar', 'H1', 'ORTH'), ('DS2', 'Dr Kumari', 'H1', 'ENT')")
+        Sql("INSERT INTO doctor VALUES ('DS1', 'Dr Kumar', 'H1', 'ORTH'), ('DS2', 'Dr Kumari', 'H1', 'ENT'), ('DS3', 'Dr D''Costa', 'H1', 'ORTH')")
         Dim html As String = Lab("L1", "Action=SpecialityWiseDoctors&DocType=ORTH&Searchval=kum")
         Assert.Contains("InsertDoctors('Dr Kumar','DS1')", html)
         Assert.DoesNotContain("DS2", html)
+        html = Lab("L1", "Action=SpecialityWiseDoctors&DocType=ORTH&Searchval=d'c")
+        Assert.Contains("InsertDoctors('Dr D\u0027Costa','DS3');"">Dr <span style='color:red'>d&#39;c</span>osta", html)
     End Sub
 
     <Fact>
     Public Sub ReagentGetMedCategory()
-        Sql("INSERT INTO medcategory VALUES ('MC3', 'Buffers', 'BF'), ('MC4', 'Controls', 'CT')")
+        Sql("INSERT INTO medcategory VALUES ('MC3', 'Buffers', 'BF'), ('MC4', 'Controls', 'CT'), ('MC6', 'O''Connor Kits', 'OK')")
         Dim html As String = Lab("L1", "Action=ReagentGetMedCategory&sWord=buff")
         Assert.Contains("InsertMedCategory('MC3','Buffers','BF')", html)
         Assert.DoesNotContain("MC4", html)
+        Assert.Contains("<span style='color:red'>o&#39;c</span>onnor Kits", Lab("L1", "Action=ReagentGetMedCategory&sWord=o'c"))
     End Sub
 
     <Fact>
@@ -196,14 +200,16 @@ Public Class LookupTests
     <Fact>
     Public Sub ModeALSearchesTheAliasAndMarksIt()
         Sql("INSERT INTO medcategory VALUES ('MC5', 'Stains', 'ST');
-            INSERT INTO item VALUES ('IT5', 'Gram Stain', 'GRX', 'MC5', 'N', 0), ('IT6', 'Giemsa GRX', 'GMS', 'MC5', 'N', 0);
-            INSERT INTO outletstock VALUES ('O5', 'IT5'), ('O5', 'IT6')")
+            INSERT INTO item VALUES ('IT5', 'Gram Stain', 'GRX', 'MC5', 'N', 0), ('IT6', 'Giemsa GRX', 'GMS', 'MC5', 'N', 0), ('IT7', 'O''Neil Stain', 'ON''S', 'MC5', 'N', 0);
+            INSERT INTO outletstock VALUES ('O5', 'IT5'), ('O5', 'IT6'), ('O5', 'IT7')")
         Dim html As String = Lab("L1", "Action=ReagentWROutletMedCategory&sword=grx&Oucode=O5&mode=AL")
         Assert.Contains("""><span style='color:red'>grx</span></a>", html)
         Assert.DoesNotContain("IT6", html)
         html = Lab("L1", "Action=ReagentWROutletMedCategory&sword=grx&Oucode=O5&mode=DS")
         Assert.Contains("Giemsa <span style='color:red'>grx</span>", html)
         Assert.DoesNotContain("IT5", html)
+        html = Lab("L1", "Action=ReagentWROutletMedCategory&sword=o'n&Oucode=O5&mode=DS")
+        Assert.Contains("FillMedList('O\u0027Neil Stain','IT7','MC5','Stains','ON\u0027S','N','0');""><span style='color:red'>o&#39;n</span>eil Stain", html)
     End Sub
 
     <Fact>

@@ -6,6 +6,7 @@ Public Class WorkListTests
 
     Private Const TestWise As String = "Action=ResultEntryHomeLoad&Module=LR&Fdate=&Tdate="
     Private Const Verification As String = "Action=ResultVerificationHomeLoad&Module=LR"
+    Private Const Addendum As String = "Action=AddendumEntryHome&Module=LR&Fdate=&Tdate="
 
     <Fact>
     Public Sub ResultEntryListsTheLabsTestsOfTheUsersGroups()
@@ -34,6 +35,13 @@ Public Class WorkListTests
         Assert.Contains("<div class='SummaryCount VVIPS'>1</div>", html)
         Assert.Contains("<div class='SummaryCount'>2</div>", html)
         Assert.Contains("Doctor <span class='DispValue'>Dr Anand</span>", html)
+        ' Each closing div tag closes one opened before it, and all are closed.
+        Dim depth As Integer = 0
+        For Each tag As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(html, "</?div")
+            depth += If(tag.Value = "<div", 1, -1)
+            Assert.True(depth >= 0)
+        Next
+        Assert.Equal(0, depth)
     End Sub
 
     <Fact>
@@ -54,7 +62,7 @@ Public Class WorkListTests
     Public Sub AddendumEntryListsEnteredResults()
         AddTest("LE4", "E8", "BE8", "HB", testSet:="tsc_entered = 'Y', bdc_remarks = 'recheck'")
         AddTest("LE4", "E9", "BE9", "HB")
-        Dim html As String = Lab("LE4", "Action=AddendumEntryHome&Module=LR&Fdate=&Tdate=")
+        Dim html As String = Lab("LE4", Addendum)
         Assert.Contains(">BE8</td>", html)
         Assert.DoesNotContain("BE9", html)
         Assert.Contains("data-value='recheck' class='RemarksFlag'", html)
@@ -63,16 +71,19 @@ Public Class WorkListTests
     <Fact>
     Public Sub ResultPrintListsTestsToBlockAndTheBlockedOnes()
         Sql("INSERT INTO users VALUES ('UB1', 'Block User');
-            INSERT INTO resultblock VALUES ('E10', 'WBC', 'Haemolysed', 'UB1', '2026-03-04 15:30')")
-        AddTest("LE5", "E10", "BP10", "HB")
+            INSERT INTO resultblock VALUES ('E10', 'WBC', 'Haemolysed, don''t print', 'UB1', '2026-03-04 15:30')")
+        AddTest("LE5", "E10", "BP10", "HB", "ptc_name = 'ANNE D''SOUZA'")
         AddTest("LE5", "E10", "BP10", "WBC", testSet:="tsc_printed = 'B'")
         Dim html As String = Lab("LE5", "Action=ResultPrint&ResultType=Block&BillNo=BP10")
         Assert.Contains("<div class='Trimchar'>HAEMOGLOBIN</div>", html)
         Assert.DoesNotContain("WBC COUNT", html)
         Assert.Contains("value='Block'", html)
+        Assert.Contains("Name :<b> ANNE D&#39;SOUZA</b>", html)
+        Assert.Contains("data-Ptname='ANNE D&#39;SOUZA' data-test='HB'", html)
         html = Lab("LE5", "Action=ResultPrint&ResultType=Blocked&BillNo=BP10")
         Assert.Contains("<div class='Trimchar'>WBC COUNT</div></td>", html)
-        Assert.Contains("Haemolysed", html)
+        Assert.Contains("<div class='Trimchar'>Haemolysed, don&#39;t print</div>", html)
+        Assert.Contains("data-Ptname='ANNE D&#39;SOUZA' data-test='WBC'", html)
         Assert.Contains("<td>Block User</td>", html)
         Assert.Contains("04/03/2026 03:30 PM", html)
         Assert.DoesNotContain("HAEMOGLOBIN", html)
@@ -89,6 +100,9 @@ Public Class WorkListTests
         Assert.Contains("HAEMOGLOBIN", html)
         Assert.Contains("GLUCOSE", html)
         Assert.Contains("Procedure Group Not Found", Lab("LG1", TestWise, ""))
+        For Each query As String In {TestWise, "Action=ResultEntryBillWiseHomeLoad&Module=LR", Verification, Addendum}
+            Assert.Contains("Procedure Group Not Found", Page("UserCode=U1&HoCode=H1&LbCode=LG1", query))
+        Next
     End Sub
 
     <Fact>
@@ -115,11 +129,14 @@ Public Class WorkListTests
         AddTest("LD1", "D1", "BD1", "HB", "bmd_date = '2026-01-10 10:00'")
         AddTest("LD1", "D2", "BD2", "HB", "bmd_date = '2026-01-11 00:30'")
         AddTest("LD1", "D3", "BD3", "HB", "bmd_date = '2026-01-04 23:00'")
+        AddTest("LD1", "D4", "BD4", "HB", "bmd_date = '2025-06-01 09:00'", "tsc_entered = 'Y'")
         Dim html As String = Lab("LD1", "Action=ResultEntryHomeLoad&Module=LR&Fdate=05/01/2026&Tdate=10/01/2026")
         Assert.Contains(">BD1</td>", html)
         Assert.DoesNotContain("BD2", html)
         Assert.DoesNotContain("BD3", html)
         Assert.Equal("Invalid From Date", Lab("LD1", "Action=ResultEntryHomeLoad&Module=LR&Fdate=31/02/2026&Tdate=10/01/2026"))
+        Assert.Contains(">BD2</td>", Lab("LD1", "Action=ResultEntryHomeLoad&Module=LR"))
+        Assert.Contains(">BD4</td>", Lab("LD1", "Action=AddendumEntryHome&Module=LR"))
     End Sub
 
     <Fact>
@@ -138,6 +155,31 @@ Public Class WorkListTests
         html = Lab("LC1", TestWise & "&Pending=P")
         Assert.Contains(">BC1</td>", html)
         Assert.DoesNotContain("BC2", html)
+    End Sub
+
+    <Fact>
+    Public Sub EntryAndAddendumRowsShowTheInfectionFlagBesideTheRemarks()
+        Sql("INSERT INTO patient VALUES ('PF1', 'NAME F1', 'M', NULL, 'CN')")
+        AddTest("LF1", "F1", "BF1", "HB", testSet:="tsc_entered = 'Y', bdc_remarks = 'recheck'")
+        Const flags As String = "class='Vulnerable Contagious' src='../img/Diseases.png' alt='alert img' width='16px'></div><img src='../img/remarks.png' id='imgRemarks' data-value='recheck'"
+        Assert.Contains(flags, Lab("LF1", TestWise))
+        Assert.Contains(flags, Lab("LF1", Addendum))
+    End Sub
+
+    <Fact>
+    Public Sub EntryAndAddendumRowsNameOnlyTheirOwnMainProcedure()
+        AddTest("LF2", "F2", "BF2", "HB", testSet:="tsc_entered = 'Y'")
+        AddTest("LF2", "F2", "BF2", "WBC", testSet:="tsc_entered = 'Y', pd_code = ''")
+        For Each html As String In {Lab("LF2", TestWise), Lab("LF2", Addendum)}
+            Assert.Contains("data-nametest='HAEMOGLOBIN' data-namemainproc='COMPLETE BLOOD...'", html)
+            Assert.Contains("data-nametest='WBC COUNT' data-namemainproc=''", html)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub EntryAndAddendumListsWithoutRowsSayNoResults()
+        Assert.Contains("No Results !", Lab("LF3", TestWise))
+        Assert.Contains("No Results !", Lab("LF3", Addendum))
     End Sub
 
     <Fact>
