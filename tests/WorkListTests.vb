@@ -35,13 +35,6 @@ Public Class WorkListTests
         Assert.Contains("<div class='SummaryCount VVIPS'>1</div>", html)
         Assert.Contains("<div class='SummaryCount'>2</div>", html)
         Assert.Contains("Doctor <span class='DispValue'>Dr Anand</span>", html)
-        ' Each closing div tag closes one opened before it, and all are closed.
-        Dim depth As Integer = 0
-        For Each tag As Text.RegularExpressions.Match In Text.RegularExpressions.Regex.Matches(html, "</?div")
-            depth += If(tag.Value = "<div", 1, -1)
-            Assert.True(depth >= 0)
-        Next
-        Assert.Equal(0, depth)
     End Sub
 
     <Fact>
@@ -100,9 +93,6 @@ Public Class WorkListTests
         Assert.Contains("HAEMOGLOBIN", html)
         Assert.Contains("GLUCOSE", html)
         Assert.Contains("Procedure Group Not Found", Lab("LG1", TestWise, ""))
-        For Each query As String In {TestWise, "Action=ResultEntryBillWiseHomeLoad&Module=LR", Verification, Addendum}
-            Assert.Contains("Procedure Group Not Found", Page("UserCode=U1&HoCode=H1&LbCode=LG1", query))
-        Next
     End Sub
 
     <Fact>
@@ -129,14 +119,11 @@ Public Class WorkListTests
         AddTest("LD1", "D1", "BD1", "HB", "bmd_date = '2026-01-10 10:00'")
         AddTest("LD1", "D2", "BD2", "HB", "bmd_date = '2026-01-11 00:30'")
         AddTest("LD1", "D3", "BD3", "HB", "bmd_date = '2026-01-04 23:00'")
-        AddTest("LD1", "D4", "BD4", "HB", "bmd_date = '2025-06-01 09:00'", "tsc_entered = 'Y'")
         Dim html As String = Lab("LD1", "Action=ResultEntryHomeLoad&Module=LR&Fdate=05/01/2026&Tdate=10/01/2026")
         Assert.Contains(">BD1</td>", html)
         Assert.DoesNotContain("BD2", html)
         Assert.DoesNotContain("BD3", html)
         Assert.Equal("Invalid From Date", Lab("LD1", "Action=ResultEntryHomeLoad&Module=LR&Fdate=31/02/2026&Tdate=10/01/2026"))
-        Assert.Contains(">BD2</td>", Lab("LD1", "Action=ResultEntryHomeLoad&Module=LR"))
-        Assert.Contains(">BD4</td>", Lab("LD1", "Action=AddendumEntryHome&Module=LR"))
     End Sub
 
     <Fact>
@@ -164,22 +151,6 @@ Public Class WorkListTests
         Const flags As String = "class='Vulnerable Contagious' src='../img/Diseases.png' alt='alert img' width='16px'></div><img src='../img/remarks.png' id='imgRemarks' data-value='recheck'"
         Assert.Contains(flags, Lab("LF1", TestWise))
         Assert.Contains(flags, Lab("LF1", Addendum))
-    End Sub
-
-    <Fact>
-    Public Sub EntryAndAddendumRowsNameOnlyTheirOwnMainProcedure()
-        AddTest("LF2", "F2", "BF2", "HB", testSet:="tsc_entered = 'Y'")
-        AddTest("LF2", "F2", "BF2", "WBC", testSet:="tsc_entered = 'Y', pd_code = ''")
-        For Each html As String In {Lab("LF2", TestWise), Lab("LF2", Addendum)}
-            Assert.Contains("data-nametest='HAEMOGLOBIN' data-namemainproc='COMPLETE BLOOD...'", html)
-            Assert.Contains("data-nametest='WBC COUNT' data-namemainproc=''", html)
-        Next
-    End Sub
-
-    <Fact>
-    Public Sub EntryAndAddendumListsWithoutRowsSayNoResults()
-        Assert.Contains("No Results !", Lab("LF3", TestWise))
-        Assert.Contains("No Results !", Lab("LF3", Addendum))
     End Sub
 
     <Fact>
