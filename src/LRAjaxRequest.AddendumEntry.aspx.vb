@@ -36,7 +36,6 @@ Partial Class LRAjaxRequest
     Try
       GF.CheckSession()
       objhossetDTO = objSettingsBLL.GetHospitalSettings()
-      Dim Datetype As String = Request.Item("DateType")
       Dim objlbparam As LABParameterSettingDTO
 
       '========================GET PROCEDURE GROUP
@@ -225,7 +224,6 @@ Partial Class LRAjaxRequest
         strwhere &= "And Billmast.Bmd_Date <= To_Date('" & TDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss ') "
       End If
 
-      objlbparam = New LABParameterSettingDTO
       objlbparam = New LabResultBLL().GetLabParameter(Session("HoCode"), Session("LbCode"))
       dtpendingtest = objbilling.GetAddendumEntryData(strprocgroup, Session("LbCode"), Session("HoCode").ToString().Trim(), "", "", "", strwhere.Trim())
 
@@ -451,11 +449,6 @@ Partial Class LRAjaxRequest
       sbData.AppendLine(" </div>")
 
 
-      Dim intlatevalue As Integer = 0
-      Dim extraheight As Integer
-      Dim maintestcode As String = ""
-      Dim latedoctor As New DataTable
-      Dim lateDept As New DataTable
 
 
       sbData.AppendLine(" <div id='DivRightSummary' class='LGShadow Heightclass' style='display:none;' >  ")
@@ -490,7 +483,6 @@ Partial Class LRAjaxRequest
       sbData.AppendLine(" <div class='SummaryNote Mech Mechine'>Machine Result</div>   ")
       sbData.AppendLine("     </div> ")
 
-      extraheight = intlatevalue
       sbData.AppendLine("     <div class='SummaryMain'>")
       sbData.AppendLine("     " & vbTab & "<div class='SummaryCount'>" & dtpendingtest.Rows.Count & "</div>")
       sbData.AppendLine(" <div class='SummaryNote'><b class='DocName'>Total Pending</b></div>  ")

@@ -39,13 +39,6 @@ Partial Public Class LRAjaxRequest
 
             Dim pgCodes As New DataTable
 
-            Dim absPath As String
-            Dim Uhost As String
-            Dim UFname1 As String = ""
-            Dim ImgSaveLoc As String
-            ImgSaveLoc = HttpContext.Current.Request.Url.AbsoluteUri
-            absPath = HttpContext.Current.Request.Url.AbsolutePath
-            Uhost = HttpContext.Current.Request.Url.Host
 
             ' Dates are read only when both Fdate and Tdate are sent. If either is missing, both
             ' stay Nothing and no date filter is added further down.
@@ -248,7 +241,6 @@ Partial Public Class LRAjaxRequest
             ' has one row per test, so a bill with three pending tests becomes one header here.
             ' The per-row counters below therefore count bills, not tests.
             PtDisList = view.ToTable(True, "BMC_SLNO", "pt_no", "ptc_name", "PTC_SEX", "PTN_YEARAGE", "PTN_MONTHAGE", "PTN_DAYAGE", "bmd_date", "DOC_NAME", "MHC_DESC", "BM_NO", "ttc_pttype", "TSC_URGENT", "BMC_IPOP", "InfectStatus", "insured", "BMC_MLC", "bmc_donor", "NsBed")
-            Dim iTotalRecords As Integer = PtDisList.Rows.Count
 
             sbHtml.AppendLine("<div id='DivDashBoardIP' class='LGShadow' >")
 
@@ -256,7 +248,7 @@ Partial Public Class LRAjaxRequest
             Dim i As Integer = 0
             Dim TotVip As Integer = 0, TotVVip As Integer = 0, TotEmrgncy As Integer = 0
             Dim TotIP As Integer = 0, TotOP As Integer = 0
-            Dim TotOutSid As Integer = 0, TotMlc As Integer = 0
+            Dim TotMlc As Integer = 0
 
 
             If PtDisList.Rows.Count > 0 Then
@@ -456,12 +448,8 @@ Partial Public Class LRAjaxRequest
             sbHtml.AppendLine("    </div>")
             sbHtml.AppendLine(" </div>")
 
-            Dim ptLvId As Integer = 0
 
-            Dim docName As String = ""
 
-            Dim _Data As New DataTable()
-            Dim _DtPtDetls As New DataTable()
 
             sbHtml.AppendLine("         <div id='DivRightSummary' class='LGShadow' >                  ")
             ' The refresh button calls ReloadPage on the client, which is expected to request this
@@ -490,7 +478,6 @@ Partial Public Class LRAjaxRequest
             sbHtml.AppendLine("     	<div class='SummaryCount EMRS'>" & TotEmrgncy & "</div>")
             sbHtml.AppendLine("         <div class='SummaryNote EMRS'>High Priority</div>           ")
             sbHtml.AppendLine("     </div> ")
-            Dim iRecordsPerPage As Integer = ptLvId
 
             sbHtml.AppendLine("     <div class='SummaryMain'>                                        ")
             ' This total uses _Da, the test-level rows, not PtDisList. It can be larger than the

@@ -1,5 +1,4 @@
 Imports System.Web
-Imports Telerik.Web.UI
 Imports System.Web.Services
 Imports System.Web.Services.Protocols
 Imports System.ComponentModel
@@ -38,7 +37,6 @@ Partial Public Class LRAjaxRequest : Inherits System.Web.UI.Page
     Private Sub LR_ReagentGetMedCategory(Optional ByVal sWord As String = "")
         Dim dt As New DataTable
         Dim sbSearchRes As New StringBuilder
-        sbSearchRes.Append("")
         Try
             dt = New LabResultBLL().GetMedicineCategory(sWord)
             sbSearchRes.AppendLine("<Ul>")
@@ -63,7 +61,6 @@ Partial Public Class LRAjaxRequest : Inherits System.Web.UI.Page
         Dim dt As New DataTable
         Dim sSearchRes As New StringBuilder
         Try
-            Dim cnt As String = 0
             dt = oLRBLL.ReagentGetMedListWROutlet(sword, Oucode, mc_code, mode)
             If dt.Rows.Count > 0 Then
                 sSearchRes.AppendLine("<Ul>")

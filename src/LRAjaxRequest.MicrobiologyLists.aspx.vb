@@ -76,7 +76,6 @@ Partial Public Class LRAjaxRequest
     Private Sub LR_GetReport(ByVal PdCode As String, Optional ByVal sWord As String = "")
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        sb.Append("")
         Try
             Dim pdcod As String
             pdcod = ""
@@ -107,8 +106,6 @@ Partial Public Class LRAjaxRequest
 
     Private Sub LR_MicrobiologyResults(Optional ByVal Searchval As String = "", Optional ByVal CurTableName As String = "", Optional ByVal rowIndex As String = "", Optional ByVal cellIndex As String = "")
 
-        Dim oLabResultBLL As New LabResultBLL
-        Dim dtDetails As New DataTable
         Dim sb As New StringBuilder
         Dim oGenfunction As New GenFunction
         Try
@@ -134,7 +131,6 @@ Partial Public Class LRAjaxRequest
     Private Sub LR_Antibiotics(Optional ByVal sFilter As String = "", Optional ByVal ctrl As String = "")
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        sb.Append("")
         Try
             Dim ctrl1 As String
             ctrl1 = ""
@@ -171,7 +167,6 @@ Partial Public Class LRAjaxRequest
     Private Sub LR_Hospitals(Optional ByVal sFilter As String = "")
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        sb.Append("")
         Try
             Dim oCrit As New Criteria
             oCrit.Add("MultiHospitalName", "LIKE", sFilter, "")

@@ -10,7 +10,6 @@ Imports System.Data
 Imports Cylaza.Sysatro.CAS.Core
 Imports Cylaza.Sysatro.CAS.Domain
 Imports System.Web.Script.Serialization
-Imports System.Web.Services.GeneratedAssemblies
 
 Partial Public Class LRAjaxRequest
     Inherits System.Web.UI.Page
@@ -18,9 +17,6 @@ Partial Public Class LRAjaxRequest
     Private Sub LoadRights()
         Dim dtblStat As DataTable
         Dim objMenu As New MenuBLL()
-        dtblStat = New DataTable()
-        Dim stbActivity As New System.Text.StringBuilder()
-        Dim ActRight As String = ""
         dtblStat = objMenu.GetUserMenuData(Session("HoCode"), Session("UserCode"), Session("UserName"), "LR", "S", "")
         Me.ViewState("Rights") = dtblStat
     End Sub
@@ -39,23 +35,14 @@ Partial Public Class LRAjaxRequest
         Dim objgen As New GenFunction
         Dim ObjLabFacad As New Cylaza.Sysatro.CAS.Domain.LabResultBLL
         Dim dtblLab As New DataTable
-        Dim ActRight As String
         Dim stbActivity As New System.Text.StringBuilder()
-        Dim TrRecordCount As Integer = 0
         Dim objSettings As New SettingsBLL()
         Dim objHospital As New HospitalSettingsDto
-        Dim ErrString As String = ""
         Try
             objgen.CheckSession()
             objHospital = objSettings.GetHospitalSettings()
 
-            Dim dtBlockPatient As New DataTable
-            Dim BillDetails As String = ""
-            Dim strNarration As String
 
-            Dim currentURL As String = System.Web.HttpContext.Current.Request.Url.AbsoluteUri
-            Dim path As String = System.Web.HttpContext.Current.Request.Url.AbsolutePath
-            Dim hostname As String = System.Web.HttpContext.Current.Request.Url.Host
 
             Dim BlockResult As String = ""
             If Request("ResultType").Trim = "Block" Then
@@ -109,7 +96,6 @@ Partial Public Class LRAjaxRequest
                     stbActivity.AppendLine("</thead>")
                     stbActivity.AppendLine("<tbody>")
                     Dim dvBill As New DataView(dtblLab)
-                    Dim dtBILL As DataTable
                     Dim BillArry() As DataRow
                     If Not IsDBNull(drv("pt_no")) Then
                         BillArry = dvBill.ToTable(True, "BMC_SLNO", "bm_no", "bmd_date", "pt_no", "ptc_name").Select("pt_no='" & drv("pt_no") & "' and ptc_name='" & drv("ptc_name").ToString().Replace("'", "''") & "' ")
@@ -155,7 +141,6 @@ Partial Public Class LRAjaxRequest
                     stbActivity.AppendLine("</tr>")
 
                     Dim dvBill As New DataView(dtblLab)
-                    Dim dtBILL As DataTable
                     Dim BillArry() As DataRow
                     If Not IsDBNull(drv("pt_no")) Then
 

@@ -12,19 +12,8 @@ Partial Public Class LRAjaxRequest
 #Region "LR Worklist"
     Private Sub LR_WorkList(ByVal FromDate As String, Optional ByVal ToDate As String = "", Optional ByVal Type As String = "I", Optional ByVal Status As String = "All", Optional ByVal chkPending As String = "", Optional ByVal chkCompleted As String = "")
 
-        Dim GenFunction As New GenFunction()
-        Dim objPatientFeedBackBLL As New PatientFeedBackBLL()
-        Dim objOutPatientBLL As New OutPatientBLL()
-        Dim objAppointmentBLL As New AppointmentBLL()
         Dim sb = New StringBuilder()
 
-        Dim da As String = ""
-        Dim optRepRs As Integer = 0
-        Dim objSettingsBLL As New SettingsBLL()
-        Dim hSetDto As New HospitalSettingsDto
-        Dim objReferenceBLL As New ReferenceBLL()
-        Dim objInvestigationBLL As New InvestigationBLL()
-        Dim objDoctorBLL As New DoctorBLL()
 
         Try
 
@@ -98,7 +87,6 @@ Partial Public Class LRAjaxRequest
     Private Sub LR_GetDoctor(Optional ByVal sWord As String = "")
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        sb.Append("")
         Try
             Dim objGenFunction As New LabResultBLL()
             ' Session("HoCode").ToString throws when the session has no HoCode. The catch then
@@ -126,7 +114,6 @@ Partial Public Class LRAjaxRequest
     Private Sub LR_NusringStation(Optional ByVal sWord As String = "")
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        sb.Append("")
         Try
             Dim objGenFunction As New LabResultBLL()
             dt = objGenFunction.GetNursingStationList(sWord, Session("HoCode").ToString)
@@ -148,7 +135,6 @@ Partial Public Class LRAjaxRequest
     Private Sub LR_SampleTypes(Optional ByVal sWord As String = "")
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        sb.Append("")
         Try
             Dim objGenFunction As New LabResultBLL()
             dt = objGenFunction.GetSampleTypes(sWord, Session("HoCode").ToString)
@@ -194,7 +180,6 @@ Partial Public Class LRAjaxRequest
     Private Sub LR_GetGttDataForProcedure(PdCode As String, Optional ByVal sWord As String = "")
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        sb.Append("")
         Try
             Dim objGenFunction As New LabResultBLL()
             dt = objGenFunction.GetGttDataForProcedure(PdCode, sWord)
@@ -218,7 +203,6 @@ Partial Public Class LRAjaxRequest
     Private Sub LR_GetProcedUnit(PdCode As String, Optional ByVal sWord As String = "", Optional ByVal CtrlId As String = "")
         Dim dt As New DataTable
         Dim sb As New StringBuilder
-        sb.Append("")
         Try
             Dim objGenFunction As New LabResultBLL()
             dt = objGenFunction.GetProcedureUnits(PdCode, sWord)

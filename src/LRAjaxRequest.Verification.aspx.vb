@@ -18,7 +18,6 @@ Partial Public Class LRAjaxRequest
         Dim ObjHosSettings As Cylaza.Sysatro.CAS.Core.HospitalSettingsDto
         Dim ObjSettingsBLL As Cylaza.Sysatro.CAS.Domain.SettingsBLL
         Dim SBInpatientQuery As New System.Text.StringBuilder
-        Dim PendingCount As Integer = 0
         ObjSettingsBLL = New Cylaza.Sysatro.CAS.Domain.SettingsBLL
         ObjHosSettings = New Cylaza.Sysatro.CAS.Core.HospitalSettingsDto
         Dim ProcGroupCode As String
@@ -27,10 +26,6 @@ Partial Public Class LRAjaxRequest
             ObjGen.CheckSession()
             ObjHosSettings = ObjSettingsBLL.GetHospitalSettings()
             Dim DtProcdureGroup As New DataTable
-            Dim Str As String = ""
-            Dim PageUrl As String = Current.Request.Url.AbsoluteUri
-            Dim PageName As String = Current.Request.Url.AbsolutePath
-            Dim HostName As String = Current.Request.Url.Host
             Dim dateType As String = Request("DateType")
             ' Dates are read only when both Fdate and Tdate are present. An unparseable From falls
             ' back to two months ago, and an unparseable To falls back to now. If either parameter
@@ -265,7 +260,6 @@ Partial Public Class LRAjaxRequest
             ' agree across its tests. If a column such as ttc_pttype or TSC_URGENT differs between
             ' tests of one bill, that bill appears once per distinct combination.
             Dim dtNewResultverify As DataTable = dv.ToTable(True, "BMC_SLNO", "pt_no", "ptc_name", "PTC_SEX", "PTN_YEARAGE", "PTN_MONTHAGE", "PTN_DAYAGE", "bmd_date", "DOC_NAME", "MHC_DESC", "BM_NO", "ttc_pttype", "TSC_URGENT", "BMC_IPOP", "InfectStatus", "insured", "BMC_MLC", "bmc_donor", "NsBed", "ip_no", "do_code")
-            Dim Count As Integer = dtNewResultverify.Rows.Count
             SBInpatientQuery.AppendLine("<div id='DivDashBoardIP' class='LGShadow Heightclass' >")
             Dim DblVerCount As Integer = 0
             ' This counts raw test rows from the unreduced table, not bills. A bill with three
@@ -278,7 +272,6 @@ Partial Public Class LRAjaxRequest
             Dim PriorityCount As Integer = 0
             Dim IPCount = 0
             Dim OPCount = 0
-            Dim CntInner = 0
             If dtNewResultverify.Rows.Count > 0 Then
                 For Each ReportRow As DataRow In dtNewResultverify.Select("", "BM_NO asc")
                     VerificationCount = VerificationCount + 1
@@ -444,10 +437,6 @@ Partial Public Class LRAjaxRequest
             SBInpatientQuery.AppendLine("<div style='height:15px;'></div>")
             SBInpatientQuery.AppendLine("    </div>")
             SBInpatientQuery.AppendLine(" </div>")
-            Dim ProcessedCount As Integer = 0
-            Dim PrStatusC As String = ""
-            Dim dtDobDept As New DataTable
-            Dim dtDoctorlist As New DataTable
             ' Summary counts come from the distinct rows, except Double Verification, which counts
             ' test rows. Total Pending is the distinct row count.
             SBInpatientQuery.AppendLine("         <div id='DivRightSummary' class='LGShadow Heightclass' style='display:none;' >                  ")
@@ -481,7 +470,6 @@ Partial Public Class LRAjaxRequest
             SBInpatientQuery.AppendLine("     	<div class='SummaryCount EMRS'>" & PriorityCount & "</div>")
             SBInpatientQuery.AppendLine("         <div class='SummaryNote EMRS'>High Priority</div>           ")
             SBInpatientQuery.AppendLine("     </div> ")
-            PendingCount = ProcessedCount
 
             SBInpatientQuery.AppendLine("     <div class='SummaryMain'>                                        ")
             SBInpatientQuery.AppendLine("     	<div class='SummaryCount'>" & dtNewResultverify.Rows.Count & "</div>")

@@ -38,15 +38,11 @@ Partial Public Class LRAjaxRequest
 
             Tmpfun.CheckSession()
             smg = setbln.GetHospitalSettings
-            Dim p = 0
             Dim param As LABParameterSettingDTO
 
             Dim b As DateTime
             Dim med As DateTime
 
-            Dim resurl = HttpContext.Current.Request.Url.AbsoluteUri
-            Dim respath = HttpContext.Current.Request.Url.AbsolutePath
-            Dim HostName = HttpContext.Current.Request.Url.Host
 
 
             Dim mainproc As String = ""
@@ -210,7 +206,6 @@ Partial Public Class LRAjaxRequest
                 End If
                 foruse = foruse & " and billmast.BMD_DATE >=    to_date('" & b.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00' ,'dd/MM/yyyy hh24:mi:ss')" & "  and billmast.BMD_DATE <=    to_date('" & med.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss ') "
             End If
-            param = New LABParameterSettingDTO()
             param = New LabResultBLL().GetLabParameter(Session("HoCode"), Session("LbCode"))
             dtResult = bll.GetTestResult(pgCode, Session("LbCode"), Session("HoCode").ToString.Trim, "", "", "", foruse.Trim)
 
@@ -265,7 +260,6 @@ Partial Public Class LRAjaxRequest
 
                     sb.AppendLine("<tr class='btnresultEntry' data-remark='" & HttpUtility.HtmlEncode(drResult("TESTOUTSIDEREMARKS").ToString) & "'>")
                     sb.AppendLine("<td>" & testCount & "</td>")
-                    Dim ptsrc As String = ""
 
                     If drResult("BMC_IPOP") = "O" Then
                         OpCnt1 = OpCnt1 + 1
@@ -486,9 +480,6 @@ Partial Public Class LRAjaxRequest
             sb.AppendLine(" </div>")
             'Total Right Side Values Are Here
 
-            Dim time As String = ""
-            Dim dtdbn As New DataTable
-            Dim dtfn As New DataTable
             sb.AppendLine("         <div id='DivRightSummary' class='LGShadow Heightclass' style='display:none;' >                  ")
             sb.AppendLine("<div id='DivSummaryCap' style='width: 15px;'><img id='imgSummExpand' src='../img/Expand.png' alt='' style='top: 312px; position: absolute; left: -3px;' title='Show Summary [Alt + X]' accesskey='X'></div>")
             sb.AppendLine("  <img class='NewButton' id='btnRefresh' title='Refresh' src='../img/Refresh.png' style='vertical-align: middle;position: absolute; margin-left: 2%;margin-top: 1px;right:2px;'  /> 	<h1 style='margin-top: 0px;'>Summary Information</h1>             ")
@@ -520,8 +511,6 @@ Partial Public Class LRAjaxRequest
             sb.AppendLine("     	<div class='SummaryCount Mech Mechine'>" & MechineResult & "</div>")
             sb.AppendLine("         <div class='SummaryNote Mech Mechine'>Machine Result</div>           ")
             sb.AppendLine("     </div> ")
-            Dim totalcnt As Integer
-            totalcnt = p
 
             sb.AppendLine("     <div class='SummaryMain'>                                        ")
             sb.AppendLine("     	<div class='SummaryCount'>" & dtResult.Rows.Count & "</div>")
