@@ -22,7 +22,7 @@ Partial Class LRAjaxRequest
   ''' </summary>
   Private Sub LR_AddendumEntryHome()
     Dim GF As New GenFunction
-    Dim objbilling As LabResultBLL = New LabResultBLL()
+    Dim objLabResult As LabResultBLL = New LabResultBLL()
     Dim dtpendingtest As New DataTable
     Dim sbData As New StringBuilder
     Dim objSettingsBLL As SettingsBLL = New SettingsBLL()
@@ -31,7 +31,7 @@ Partial Class LRAjaxRequest
     Dim dtProceduregrp As DataTable = New DataTable()
     Dim strwhere As String
     Dim FDate, TDate As DateTime
-    Dim shCode As String, strprocgroup As String = ""
+    Dim pgCode As String, strprocgroup As String = ""
 
     Try
       GF.CheckSession()
@@ -40,10 +40,10 @@ Partial Class LRAjaxRequest
 
       '========================GET PROCEDURE GROUP
 
-      shCode = Convert.ToString(Session("PgCode"))
+      pgCode = Convert.ToString(Session("PgCode"))
 
-      If shCode.Trim() = "ALL" Then
-        dtProceduregrp = objbilling.GetProcedureGroups(Request.Item("Module"), Session("UserCode"))
+      If pgCode.Trim() = "ALL" Then
+        dtProceduregrp = objLabResult.GetProcedureGroups(Request.Item("Module"), Session("UserCode"))
 
         strprocgroup = ""
         For Each dsrow As DataRow In dtProceduregrp.Rows
@@ -54,13 +54,13 @@ Partial Class LRAjaxRequest
 
         strprocgroup = strprocgroup.Trim.TrimEnd(",")
 
-      ElseIf shCode <> Nothing AndAlso shCode <> "ALL" Then
+      ElseIf pgCode <> Nothing AndAlso pgCode <> "ALL" Then
 
-        If shCode.StartsWith("~") Then
-          shCode = shCode.Remove(0, 1)
+        If pgCode.StartsWith("~") Then
+          pgCode = pgCode.Remove(0, 1)
         End If
 
-        strprocgroup = shCode.Replace(",", "','").TrimStart
+        strprocgroup = pgCode.Replace(",", "','").TrimStart
         strprocgroup = strprocgroup.Insert(0, "'")
         strprocgroup = strprocgroup.Insert(strprocgroup.Length, "'")
 
@@ -225,7 +225,7 @@ Partial Class LRAjaxRequest
       End If
 
       objlbparam = New LabResultBLL().GetLabParameter(Session("HoCode"), Session("LbCode"))
-      dtpendingtest = objbilling.GetAddendumEntryData(strprocgroup, Session("LbCode"), Session("HoCode").ToString().Trim(), "", "", "", strwhere.Trim())
+      dtpendingtest = objLabResult.GetAddendumEntryData(strprocgroup, Session("LbCode"), Session("HoCode").ToString().Trim(), "", "", "", strwhere.Trim())
 
 
       sbData.AppendLine("<div id='DivDashBoardIP' class='LGShadow Heightclass' >")
@@ -268,7 +268,7 @@ Partial Class LRAjaxRequest
       Mechcount = 0
 
       If dtpendingtest.Rows.Count > 0 Then
-        Dim dtProcedure As DataTable = objbilling.GetProcedure(Session("HoCode").ToString().Trim(), " Pd.Pdc_Status = 'Y' ")
+        Dim dtProcedure As DataTable = objLabResult.GetProcedure(Session("HoCode").ToString().Trim(), " Pd.Pdc_Status = 'Y' ")
         Dim dr As DataRow()
         For Each dsrow As DataRow In dtpendingtest.Rows
           intSlNo += 1

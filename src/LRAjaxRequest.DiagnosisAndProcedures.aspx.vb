@@ -244,8 +244,8 @@ Partial Class LRAjaxRequest
         Try
             Dim dtbSelectedProcedures As New DataTable
             Dim bizLayer As New SampleCollectionBLL
-            Dim ProcType As String = ""
-            If ProcType.Trim.Length = 0 Then
+            Dim ProcGroupCodes As String = ""
+            If ProcGroupCodes.Trim.Length = 0 Then
                 Dim dtbProcType As New DataTable
                 Dim LabResultBL As New LabResultBLL
                 dtbProcType = LabResultBL.GetProcedureGroups("LR", Session("UserCode"))
@@ -255,7 +255,7 @@ Partial Class LRAjaxRequest
                         ' Builds a quoted, comma-separated list ordered by PGC_DESC. Codes A and B
                         ' give "'A','B',", and the trailing comma is removed when the list is
                         ' passed on. A user with no groups passes an empty string.
-                        ProcType = ProcType.Trim & "'" & dr("PG_CODE") & "',"
+                        ProcGroupCodes = ProcGroupCodes.Trim & "'" & dr("PG_CODE") & "',"
                     Next
 
                 End If
@@ -263,7 +263,7 @@ Partial Class LRAjaxRequest
 
             ' The last argument is "Y" here and "N" in LR_LoadSubProcedures. The group list and
             ' the other arguments are built the same way in both.
-            dtbSelectedProcedures = bizLayer.GetBillDetailsByBillNo(BillNo, BillSlno, Session("HoCode").ToString.Trim, ProcType.TrimEnd(","), "Y")
+            dtbSelectedProcedures = bizLayer.GetBillDetailsByBillNo(BillNo, BillSlno, Session("HoCode").ToString.Trim, ProcGroupCodes.TrimEnd(","), "Y")
             Dim strProc As New System.Text.StringBuilder
             If Not IsNothing(dtbSelectedProcedures) And dtbSelectedProcedures.Rows.Count > 0 Then
                 strProc.Append("<div  style='max-height:190px;overflow:auto;margin-top:5px'>")
@@ -309,21 +309,21 @@ Partial Class LRAjaxRequest
         Try
             Dim dtbSelectedProcedures As New DataTable
             Dim bizLayer As New SampleCollectionBLL
-            Dim ProcType As String = ""
-            If ProcType.Trim.Length = 0 Then
+            Dim ProcGroupCodes As String = ""
+            If ProcGroupCodes.Trim.Length = 0 Then
                 Dim dtbProcType As New DataTable
                 Dim LabResultBL As New LabResultBLL
                 dtbProcType = LabResultBL.GetProcedureGroups("LR", Session("UserCode"))
 
                 If dtbProcType.Rows.Count > 0 Then
                     For Each dr As DataRow In dtbProcType.Select("", "PGC_DESC")
-                        ProcType = ProcType.Trim & "'" & dr("PG_CODE") & "',"
+                        ProcGroupCodes = ProcGroupCodes.Trim & "'" & dr("PG_CODE") & "',"
                     Next
 
                 End If
             End If
 
-            dtbSelectedProcedures = bizLayer.GetBillDetailsByBillNo(BillNo, BillSlno, Session("HoCode").ToString.Trim, ProcType.TrimEnd(","), "N")
+            dtbSelectedProcedures = bizLayer.GetBillDetailsByBillNo(BillNo, BillSlno, Session("HoCode").ToString.Trim, ProcGroupCodes.TrimEnd(","), "N")
             Dim strProc As New System.Text.StringBuilder
             If Not IsNothing(dtbSelectedProcedures) And dtbSelectedProcedures.Rows.Count > 0 Then
                 strProc.Append("<div  style='max-height:190px;overflow:auto;margin-top:5px'>")

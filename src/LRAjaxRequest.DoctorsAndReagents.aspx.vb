@@ -17,18 +17,18 @@ Partial Public Class LRAjaxRequest : Inherits System.Web.UI.Page
     Private Sub LR_SpecialityWiseDoctors(ByVal DocType As String, Optional ByVal Searchval As String = "")
         Dim _oTheaterBLL As New TheaterBLL
         Dim _theaterdt As New DataTable
-        Dim _sre As New StringBuilder
+        Dim sb As New StringBuilder
         Try
             _theaterdt = _oTheaterBLL.GetDoctorsListByType(DocType, HttpContext.Current.Session("HOCODE"), Searchval, "")
             If _theaterdt.Rows.Count > 0 Then
-                _sre.AppendLine("<Ul>")
+                sb.AppendLine("<Ul>")
                 For Each _row As DataRow In _theaterdt.Rows
-                    _sre.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertDoctors('" & JsArg(_row("DOC_NAME")) & "','" & JsArg(_row("DO_CODE")) & "');"">" &
+                    sb.AppendLine("<li><a href='javascript:void(0)' onclick=""javascript:InsertDoctors('" & JsArg(_row("DOC_NAME")) & "','" & JsArg(_row("DO_CODE")) & "');"">" &
                             HighlightMatch(_row("DOC_NAME").ToString(), Searchval) & "</a></li>")
                 Next
-                _sre.AppendLine("</Ul>")
+                sb.AppendLine("</Ul>")
             End If
-            Response.Write(_sre.ToString)
+            Response.Write(sb.ToString)
         Catch ex As Exception
             Response.Write(HttpUtility.HtmlEncode(ex.Message))
         End Try

@@ -88,7 +88,7 @@ Partial Public Class LRAjaxRequest
                 stbActivity.AppendLine("<th style='width:40% !important'>Test</th>")
                 stbActivity.AppendLine("<th>&nbsp;</th>")
                 stbActivity.AppendLine("</tr>")
-                Dim iVoucher As Integer = 0
+                Dim slNo As Integer = 0
                 For Each drv As DataRow In dtBlockPtnum.Select()
                     stbActivity.AppendLine("<tr>")
                     stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='4'><table class='Pthead' style='border-spacing:initial' width='100%'><tr><td style='width:50% !important'>Patient ID :<b> " & HtmlText(drv("pt_No")) & "</td><td style='width:50% !important'>Name :<b> " & HtmlText(drv("ptc_name")) & "</b></td></tr></table></td>")
@@ -108,9 +108,9 @@ Partial Public Class LRAjaxRequest
                             stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='4'><table style='border-spacing:initial' class='BillHead' width='100%'><tr><td style='width: 50% !important;'>Bill# :<b> " & HtmlText(drBill("bm_no")) & "</b></td><td style='width: 50% !important;'>Bill Date :<b> " & CDate(drBill("bmd_date")).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "</b></td></tr></table></td>")
                             stbActivity.AppendLine("</tr>")
                             For Each drvBlockPt As DataRow In dtblLab.Select("bmc_slno='" & drBill("bmc_slno") & "'")
-                                iVoucher = iVoucher + 1
+                                slNo = slNo + 1
                                 stbActivity.AppendLine("<tr style='font-size:12px;'>")
-                                stbActivity.AppendLine("<td style='text-align:center;'>" & iVoucher & "</td>")
+                                stbActivity.AppendLine("<td style='text-align:center;'>" & slNo & "</td>")
                                 stbActivity.AppendLine("<td style=''><div class='Trimchar'>" & HtmlText(drvBlockPt("MainTest")) & "</div></td>")
                                 stbActivity.AppendLine("<td style=''><div class='Trimchar'>" & HtmlText(drvBlockPt("pdc_desc")) & "</div></td>")
                                 stbActivity.AppendLine("<td style='text-align:right' > <input type='button' title='Block result print' style='margin-top: 1px;margin-bottom: 1px;width:100px' data-Ptname='" & HtmlText(drvBlockPt("ptc_name")) & "' data-test='" & HtmlText(drvBlockPt("tsc_pdcodesub")) & "' data-PatId='" & HtmlText(drvBlockPt("pt_no")) & "' data-bmcslno='" & HtmlText(drvBlockPt("bmc_slno")) & "' data-bmno='" & HtmlText(drvBlockPt("bm_no")) & "' data-pdcode='" & HtmlText(drvBlockPt("pd_code")) & "' data-TestName='" & HtmlText(drvBlockPt("pdc_desc")) & "' data-bmccnt='" & HtmlText(drvBlockPt("bmc_cnt")) & "' class='btnBlock NewButton  sub" + HtmlText(drvBlockPt("bm_no")) + "' value='Block'  /></td>")
@@ -134,7 +134,7 @@ Partial Public Class LRAjaxRequest
                 stbActivity.AppendLine("</tr>")
                 stbActivity.AppendLine("</thead>")
                 stbActivity.AppendLine("<tbody>")
-                Dim iVoucher As Integer = 0
+                Dim slNo As Integer = 0
                 For Each drv As DataRow In dtBlockPtnum.Select()
                     stbActivity.AppendLine("<tr>")
                     stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='6'><table style='border-spacing:initial' class='Pthead' width='100%'><tr><td style='width: 50% !important;'>Patient ID :<b> " & HtmlText(drv("pt_No")) & "</td><td style='width: 50% !important;'>Name : <b>" & HtmlText(drv("ptc_name")) & "</b></td></tr></table></td>")
@@ -155,9 +155,9 @@ Partial Public Class LRAjaxRequest
                             stbActivity.AppendLine("<td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td style='display:none'></td><td colspan='6'><table style='border-spacing:initial' class='BillHead'  width='100%'><tr><td style='width: 10%;'>Bill# : <b>" & HtmlText(drBill("bm_no")) & "</b></td><td style='width: 55%;'>Bill Date :<b> " & CDate(drBill("bmd_date")).ToString("dd/MM/yyyy hh:mm:ss tt", System.Globalization.CultureInfo.InvariantCulture) & "</b></td></tr></table></td>")
                             stbActivity.AppendLine("</tr>")
                             For Each drvBlockPt As DataRow In dtblLab.Select("bmc_slno='" & drBill("bmc_slno") & "'")
-                                iVoucher = iVoucher + 1
+                                slNo = slNo + 1
                                 stbActivity.AppendLine("<tr>")
-                                stbActivity.AppendLine("<td style='text-align:center;'>" & iVoucher & "</td>")
+                                stbActivity.AppendLine("<td style='text-align:center;'>" & slNo & "</td>")
                                 stbActivity.AppendLine("<td style=''><div class='Trimchar'>" & HtmlText(drvBlockPt("pdc_desc")) & "</div></td>")
                                 stbActivity.AppendLine("<td><div class='Trimchar'>" & HtmlText(drvBlockPt("RBC_REASON")) & "</div></td>")
                                 Dim RegUser As String = ""

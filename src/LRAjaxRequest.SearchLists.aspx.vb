@@ -88,10 +88,10 @@ Partial Public Class LRAjaxRequest
         Dim dt As New DataTable
         Dim sb As New StringBuilder
         Try
-            Dim objGenFunction As New LabResultBLL()
+            Dim objDataBLL As New LabResultBLL()
             ' Session("HoCode").ToString throws when the session has no HoCode. The catch then
             ' logs it and the response stays empty.
-            dt = objGenFunction.GetDoctorList(sWord, Session("HoCode").ToString)
+            dt = objDataBLL.GetDoctorList(sWord, Session("HoCode").ToString)
             sb.AppendLine("<Ul>")
             If dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows
@@ -115,8 +115,8 @@ Partial Public Class LRAjaxRequest
         Dim dt As New DataTable
         Dim sb As New StringBuilder
         Try
-            Dim objGenFunction As New LabResultBLL()
-            dt = objGenFunction.GetNursingStationList(sWord, Session("HoCode").ToString)
+            Dim objDataBLL As New LabResultBLL()
+            dt = objDataBLL.GetNursingStationList(sWord, Session("HoCode").ToString)
             sb.AppendLine("<Ul>")
             If dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows
@@ -136,8 +136,8 @@ Partial Public Class LRAjaxRequest
         Dim dt As New DataTable
         Dim sb As New StringBuilder
         Try
-            Dim objGenFunction As New LabResultBLL()
-            dt = objGenFunction.GetSampleTypes(sWord, Session("HoCode").ToString)
+            Dim objDataBLL As New LabResultBLL()
+            dt = objDataBLL.GetSampleTypes(sWord, Session("HoCode").ToString)
             sb.AppendLine("<Ul>")
             If dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows
@@ -181,8 +181,8 @@ Partial Public Class LRAjaxRequest
         Dim dt As New DataTable
         Dim sb As New StringBuilder
         Try
-            Dim objGenFunction As New LabResultBLL()
-            dt = objGenFunction.GetGttDataForProcedure(PdCode, sWord)
+            Dim objDataBLL As New LabResultBLL()
+            dt = objDataBLL.GetGttDataForProcedure(PdCode, sWord)
             sb.AppendLine("<Ul>")
             If dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows
@@ -204,8 +204,8 @@ Partial Public Class LRAjaxRequest
         Dim dt As New DataTable
         Dim sb As New StringBuilder
         Try
-            Dim objGenFunction As New LabResultBLL()
-            dt = objGenFunction.GetProcedureUnits(PdCode, sWord)
+            Dim objDataBLL As New LabResultBLL()
+            dt = objDataBLL.GetProcedureUnits(PdCode, sWord)
             sb.AppendLine("<Ul>")
             If dt.Rows.Count > 0 Then
                 For Each dr As DataRow In dt.Rows

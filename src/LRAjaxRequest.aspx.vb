@@ -40,8 +40,8 @@ Partial Public Class LRAjaxRequest
             smg = setbln.GetHospitalSettings
             Dim param As LABParameterSettingDTO
 
-            Dim b As DateTime
-            Dim med As DateTime
+            Dim fDate As DateTime
+            Dim tDate As DateTime
 
 
 
@@ -196,15 +196,15 @@ Partial Public Class LRAjaxRequest
 
 
             If Not IsNothing(fromDate) AndAlso Not IsNothing(toDate) AndAlso fromDate.Trim.Length > 0 AndAlso toDate.Trim.Length > 0 Then
-                If Tmpfun.ConvertToDate(fromDate, b, "dd/MM/yyyy") = False Then
+                If Tmpfun.ConvertToDate(fromDate, fDate, "dd/MM/yyyy") = False Then
                     Response.Write("Invalid From Date")
                     Exit Sub
                 End If
-                If Tmpfun.ConvertToDate(toDate, med, "dd/MM/yyyy") = False Then
+                If Tmpfun.ConvertToDate(toDate, tDate, "dd/MM/yyyy") = False Then
                     Response.Write("Invalid To Date")
                     Exit Sub
                 End If
-                foruse = foruse & " and billmast.BMD_DATE >=    to_date('" & b.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00' ,'dd/MM/yyyy hh24:mi:ss')" & "  and billmast.BMD_DATE <=    to_date('" & med.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss ') "
+                foruse = foruse & " and billmast.BMD_DATE >=    to_date('" & fDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 00:00:00' ,'dd/MM/yyyy hh24:mi:ss')" & "  and billmast.BMD_DATE <=    to_date('" & tDate.ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture) & " 23:59:59','dd/MM/yyyy hh24:mi:ss ') "
             End If
             param = New LabResultBLL().GetLabParameter(Session("HoCode"), Session("LbCode"))
             dtResult = bll.GetTestResult(pgCode, Session("LbCode"), Session("HoCode").ToString.Trim, "", "", "", foruse.Trim)
@@ -277,12 +277,12 @@ Partial Public Class LRAjaxRequest
                     sb.AppendLine("<td class='EnableSelection'>" & HttpUtility.HtmlEncode(drResult("PT_NO").ToString) & "</td>")
                     Dim ptCat As String = ""
 
-                    Dim font As String = drResult("ptc_name").ToString
-                    Dim chartname As String = drResult("ptc_name").ToString
-                    If chartname.Trim.Length > 15 Then
-                        chartname = Left(chartname, 15).Trim + "..."
+                    Dim fullName As String = drResult("ptc_name").ToString
+                    Dim shortName As String = drResult("ptc_name").ToString
+                    If shortName.Trim.Length > 15 Then
+                        shortName = Left(shortName, 15).Trim + "..."
                     End If
-                    sb.AppendLine("<td  class='EnableSelection'  title='" & HttpUtility.HtmlEncode(font) & "'>" & HttpUtility.HtmlEncode(chartname.Trim) & "")
+                    sb.AppendLine("<td  class='EnableSelection'  title='" & HttpUtility.HtmlEncode(fullName) & "'>" & HttpUtility.HtmlEncode(shortName.Trim) & "")
 
                     If drResult("ttc_pttype") = "VIP" Then
                         VipCount1 = VipCount1 + 1
@@ -299,12 +299,12 @@ Partial Public Class LRAjaxRequest
                     End If
 
 
-                    Dim Name As String = drResult("NsBed").ToString
-                    Dim patientname As String = drResult("NsBed").ToString
-                    If patientname.Trim.Length > 15 Then
-                        patientname = Left(patientname, 15).Trim + "..."
+                    Dim nsBed As String = drResult("NsBed").ToString
+                    Dim shortNsBed As String = drResult("NsBed").ToString
+                    If shortNsBed.Trim.Length > 15 Then
+                        shortNsBed = Left(shortNsBed, 15).Trim + "..."
                     End If
-                    sb.AppendLine("<td   title='" & HttpUtility.HtmlEncode(Name) & "'>" & HttpUtility.HtmlEncode(patientname.Trim) & "")
+                    sb.AppendLine("<td   title='" & HttpUtility.HtmlEncode(nsBed) & "'>" & HttpUtility.HtmlEncode(shortNsBed.Trim) & "")
                     sb.AppendLine("</td>")
                     If IsDBNull(drResult("smc_slno")) = False Then
                         sb.AppendLine("<td  class='EnableSelection'>" & HttpUtility.HtmlEncode(drResult("smc_slno").ToString) & "</td>")

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The calls of the build issue: patient types from the database and the fixed microbiology result
-''' list.
+''' The page's own calls: patient types from the database, the fixed microbiology result list and
+''' an unknown Action.
 ''' </summary>
 Public Class PageTests
 
