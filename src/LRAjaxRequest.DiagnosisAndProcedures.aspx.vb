@@ -240,7 +240,6 @@ Partial Class LRAjaxRequest
     Public Sub LR_LoadProcedures(ByVal BillNo As String, Optional ByVal BillSlno As String = "")
         Dim GenFunction As New GenFunction
         Dim Count As Integer = 0
-        Dim strProcedureName As String = ""
         Try
             Dim dtbSelectedProcedures As New DataTable
             Dim bizLayer As New SampleCollectionBLL
@@ -274,10 +273,6 @@ Partial Class LRAjaxRequest
                 DtMain = dtbSelectedProcedures.DefaultView.ToTable(True, "Main")
 
                 For Each dr As DataRow In DtMain.Select
-                    If strProcedureName.Length > 0 Then
-                        strProcedureName += "<br/>"
-                    End If
-
                     Count = Count + 1
                     strProc.Append("<tr>")
                     strProc.Append("<td style='padding-right:8px;vertical-align:top;border-bottom:1px solid rgb(230, 230, 230);color:gray'>" & Count & ".")
@@ -305,7 +300,6 @@ Partial Class LRAjaxRequest
     Public Sub LR_LoadSubProcedures(ByVal BillNo As String, Optional ByVal BillSlno As String = "", Optional ByVal MainPdcode As String = "")
         Dim GenFunction As New GenFunction
         Dim Count As Integer = 0
-        Dim strProcedureName As String = ""
         Try
             Dim dtbSelectedProcedures As New DataTable
             Dim bizLayer As New SampleCollectionBLL
@@ -332,10 +326,6 @@ Partial Class LRAjaxRequest
                 ' Apostrophes in the code are doubled so it stays inside the quoted DataTable
                 ' filter literal. Only sub rows whose PD_CODE equals MainPdcode are listed.
                 For Each dr As DataRow In dtbSelectedProcedures.Select("PD_CODE='" & Replace(MainPdcode, "'", "''") & "'")
-                    If strProcedureName.Length > 0 Then
-                        strProcedureName += "<br/>"
-                    End If
-
                     Count = Count + 1
                     strProc.Append("<tr>")
                     strProc.Append("<td style='padding-right:8px;vertical-align:top;border-bottom:1px solid rgb(230, 230, 230);color:gray'>" & Count & ".")

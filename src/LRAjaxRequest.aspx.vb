@@ -439,23 +439,6 @@ Partial Public Class LRAjaxRequest
 
                     End If
                     sb.AppendLine("<td>" & ReportTypeText & "" & MechineResultImg & "" & InfectWarning & "</td>")
-                    Dim nat1 As String = ""
-                    If IsDBNull(drResult("pdc_normtype")) = False Then
-                        If drResult("pdc_normtype") = "C" Then
-                            If drResult("TSC_RESULT").ToString.Trim.Length > 0 Then
-                                nat1 = "checked"
-                            Else
-                                nat1 = ""
-                            End If
-                        Else
-                            If CInt(Val(drResult("TSN_RESULT").ToString.Trim)) > 0 Then
-                                nat1 = "checked"
-                            Else
-                                nat1 = ""
-                            End If
-                        End If
-
-                    End If
                     sb.AppendLine("<td title='" & HttpUtility.HtmlEncode(drResult("MHC_DESC").ToString.Trim) & "'>" & HttpUtility.HtmlEncode(drResult("MHC_ALIAS").ToString) & "</td>")
                     If drResult("TSC_URGENT") = "H" Then
                         EmrPen1 = EmrPen1 + 1
