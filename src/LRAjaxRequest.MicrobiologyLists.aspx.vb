@@ -195,6 +195,8 @@ Partial Public Class LRAjaxRequest
         Dim result As New StringBuilder
         Dim last As Integer = 0
         For Each m As Match In Regex.Matches(text, pattern, RegexOptions.IgnoreCase)
+            ' Encodes only the slices between matches, so markup in the data never reaches the
+            ' page as HTML while the highlight span does.
             result.Append(HttpUtility.HtmlEncode(text.Substring(last, m.Index - last)))
             result.Append("<span style='color:red'>").Append(HttpUtility.HtmlEncode(searchText)).Append("</span>")
             last = m.Index + m.Length

@@ -357,18 +357,8 @@ Partial Public Class LRAjaxRequest
     ''' </summary>
     Private Shared Function HighlightMatch(ByVal text As String, ByVal searchText As String) As String
         If String.IsNullOrEmpty(searchText) Then Return HttpUtility.HtmlEncode(text)
-        Dim result As New StringBuilder()
-        Dim position As Integer = 0
         ' Regex.Escape makes characters such as "(", "." or "+" in user input match literally and
         ' stops them from throwing on a bad pattern.
-        For Each m As Match In Regex.Matches(text, Regex.Escape(searchText), RegexOptions.IgnoreCase)
-            ' Encodes only the slices between matches, so markup in the data never reaches the
-            ' page as HTML while the highlight span does.
-            result.Append(HttpUtility.HtmlEncode(text.Substring(position, m.Index - position)))
-            result.Append("<span style='color:red'>").Append(HttpUtility.HtmlEncode(searchText)).Append("</span>")
-            position = m.Index + m.Length
-        Next
-        result.Append(HttpUtility.HtmlEncode(text.Substring(position)))
-        Return result.ToString()
+        Return HighlightMatch(text, Regex.Escape(searchText), searchText)
     End Function
 End Class
